@@ -53,7 +53,6 @@ Module Module1
     Public E_res2 As String
     Private E_lfanew As Int32
     Private isWrited As Boolean
-    Public e_res() As Byte
     ''' <summary>
     ''' Writes one rip&lt;N&gt;.ico per recognised block. Module2.fi must be set, and the
     ''' &lt;name&gt;_Resource folder must already exist, or WriteAllBytes throws. Countpic restarts

@@ -1,0 +1,13 @@
+Public Class Form1
+
+    Private Sub OpenMenuItem_Click(sender As Object, e As EventArgs) Handles OpenMenuItem.Click
+        isCancel = OpenFileDialog1.ShowDialog() <> DialogResult.OK
+        If isCancel Then Return
+        fileName = OpenFileDialog1.FileName
+        fi = New IO.FileInfo(fileName)
+        Cursor = Cursors.WaitCursor
+        ReportBox.Text = Start()
+        Cursor = Cursors.Default
+    End Sub
+
+End Class
