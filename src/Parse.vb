@@ -36,10 +36,149 @@ Partial Module Module1
                     Field("e_ss", Hex(E_ss)) & Field("e_sp", Hex(E_sp)) & Field("e_csum", Hex(E_csum)) &
                     Field("e_ip", Hex(E_ip)) & Field("e_cs", Hex(E_cs)) & Field("e_lfarlc", Hex(E_lfarlc)) &
                     Field("e_ovno", E_ovno) & Field("e_res", E_res2) & Field("e_lfanew", Hex(E_lfanew)))
+                If Signature = "PE" Then report &= ParsePE(f1)
             End If
         End Using
 
         Return report
+    End Function
+
+    ''' <summary>
+    ''' The PE parts, read from e_lfanew + 4 on: file header, optional header, data directories and
+    ''' the section table.
+    ''' </summary>
+    Private Function ParsePE(f1 As BinaryReader) As String
+        f1.BaseStream.Position = E_lfanew + 4
+        Machine = f1.ReadInt16()
+        NumberOfSections = f1.ReadInt16()
+        TimeDateStamp = f1.ReadInt32()
+        PointerToSymbolTable = f1.ReadInt32()
+        NumberOfSymbols = f1.ReadInt32()
+        SizeOfOptionalHeader = f1.ReadInt16()
+        Characteristics = f1.ReadInt16()
+
+        Dim machineName As String = LCase(Hex(Machine))
+        If MMachine.ContainsKey(machineName) Then machineName = MMachine(machineName)
+        Dim report As String = Part("FILE HEADER", Field("Machine", machineName) &
+            Field("NumberOfSections", NumberOfSections) &
+            Field("TimeDateStamp", Hex(TimeDateStamp) & "  " & UnixTimeStampToDateTime(TimeDateStamp And &HFFFFFFFFL)) &
+            Field("PointerToSymbolTable", Hex(PointerToSymbolTable)) & Field("NumberOfSymbols", NumberOfSymbols) &
+            Field("SizeOfOptionalHeader", SizeOfOptionalHeader) &
+            Field("Characteristics", Hex(Uint(Characteristics))) & FlagNames(Uint(Characteristics), Characteristics_flags))
+
+        Magic = f1.ReadInt16()
+        plus = LCase(Hex(Magic)) = "20b"
+        MajorLinkerVersion = f1.ReadByte()
+        MinorLinkerVersion = f1.ReadByte()
+        SizeOfCode = f1.ReadInt32()
+        SizeOfInitializedData = f1.ReadInt32()
+        SizeOfUnnitializedData = f1.ReadInt32()
+        AddressOfEntryPoint = f1.ReadInt32()
+        BaseOfCode = f1.ReadInt32()
+        ' PE32+ has no BaseOfData, and its ImageBase and stack and heap sizes are 8 bytes.
+        BaseOfData = If(plus, 0, f1.ReadInt32())
+        ImageBase = If(plus, f1.ReadInt64(), f1.ReadUInt32())
+        SectionAlignment = f1.ReadInt32()
+        FileAlignment = f1.ReadInt32()
+        MajorOperatingSystemVersion = f1.ReadInt16()
+        MinorOperatingSystemVersion = f1.ReadInt16()
+        MajorImageVersion = f1.ReadInt16()
+        MinorImageVersion = f1.ReadInt16()
+        MajorSubsystemVersion = f1.ReadInt16()
+        MinorSubsystemVersion = f1.ReadInt16()
+        Win32VersionValue = f1.ReadInt32()
+        SizeOfimage = f1.ReadInt32()
+        SizeOfHeaders = f1.ReadInt32()
+        Checksum = f1.ReadInt32()
+        Subsystem2 = f1.ReadInt16()
+        DLLCharacteristics = f1.ReadInt16()
+        SizeOfStackReserve = If(plus, f1.ReadInt64(), f1.ReadUInt32())
+        SizeOfStackCommit = If(plus, f1.ReadInt64(), f1.ReadUInt32())
+        SizeOfHeapReserve = If(plus, f1.ReadInt64(), f1.ReadUInt32())
+        SizeOfHeapCommit = If(plus, f1.ReadInt64(), f1.ReadUInt32())
+        LoaderFlags = f1.ReadInt32()
+        NumberOfRvaAndSizes = f1.ReadInt32()
+
+        Dim magicName As String = LCase(Hex(Magic))
+        If MMagic.ContainsKey(magicName) Then magicName = MMagic(magicName)
+        Dim subsystemName As String = LCase(Hex(Subsystem2))
+        If Subsystem.ContainsKey(subsystemName) Then subsystemName = Subsystem(subsystemName)
+        report &= Part("OPTIONAL HEADER", Field("Magic", magicName) &
+            Field("MajorLinkerVersion", MajorLinkerVersion) & Field("MinorLinkerVersion", MinorLinkerVersion) &
+            Field("SizeOfCode", Hex(SizeOfCode)) & Field("SizeOfInitializedData", Hex(SizeOfInitializedData)) &
+            Field("SizeOfUninitializedData", Hex(SizeOfUnnitializedData)) &
+            Field("AddressOfEntryPoint", Hex(AddressOfEntryPoint)) & Field("BaseOfCode", Hex(BaseOfCode)) &
+            If(plus, "", Field("BaseOfData", Hex(BaseOfData))) & Field("ImageBase", Hex(ImageBase)) &
+            Field("SectionAlignment", Hex(SectionAlignment)) & Field("FileAlignment", Hex(FileAlignment)) &
+            Field("MajorOperatingSystemVersion", MajorOperatingSystemVersion) &
+            Field("MinorOperatingSystemVersion", MinorOperatingSystemVersion) &
+            Field("MajorImageVersion", MajorImageVersion) & Field("MinorImageVersion", MinorImageVersion) &
+            Field("MajorSubsystemVersion", MajorSubsystemVersion) & Field("MinorSubsystemVersion", MinorSubsystemVersion) &
+            Field("Win32VersionValue", Win32VersionValue) & Field("SizeOfImage", Hex(SizeOfimage)) &
+            Field("SizeOfHeaders", Hex(SizeOfHeaders)) & Field("CheckSum", Hex(Checksum)) &
+            Field("Subsystem", subsystemName) &
+            Field("DllCharacteristics", Hex(Uint(DLLCharacteristics))) & FlagNames(Uint(DLLCharacteristics), DllCharacteristics_flags) &
+            Field("SizeOfStackReserve", Hex(SizeOfStackReserve)) & Field("SizeOfStackCommit", Hex(SizeOfStackCommit)) &
+            Field("SizeOfHeapReserve", Hex(SizeOfHeapReserve)) & Field("SizeOfHeapCommit", Hex(SizeOfHeapCommit)) &
+            Field("LoaderFlags", Hex(LoaderFlags)) & Field("NumberOfRvaAndSizes", NumberOfRvaAndSizes))
+
+        ' Entry i (from 1) of the data directories is named DataDirectoryName(i).
+        Dim directoryRva(16) As Integer
+        Dim directorySize(16) As Integer
+        Dim directories As String = ""
+        For i As Integer = 1 To Math.Min(NumberOfRvaAndSizes, 16)
+            directoryRva(i) = f1.ReadInt32()
+            directorySize(i) = f1.ReadInt32()
+            If directoryRva(i) <> 0 Or directorySize(i) <> 0 Then
+                directories &= Field(DataDirectoryName(i), Hex(directoryRva(i)) & "  size " & Hex(directorySize(i)))
+            End If
+        Next
+        report &= Part("DATA DIRECTORIES", directories)
+
+        ' Section i fills column i: rows 0-1 the name, then VirtualSize, VirtualAddress,
+        ' SizeOfRawData, PointerToRawData, PointerToRelocations, PointerToLinenumbers, the two
+        ' counts and Characteristics.
+        f1.BaseStream.Position = E_lfanew + 24 + SizeOfOptionalHeader
+        ReDim Sections(9, NumberOfSections)
+        Dim sectionList As String = ""
+        For i As Integer = 1 To NumberOfSections
+            For row As Integer = 0 To 9
+                Sections(row, i) = f1.ReadInt32()
+            Next
+            Dim name() As Byte = BitConverter.GetBytes(Sections(0, i)).Concat(BitConverter.GetBytes(Sections(1, i))).ToArray()
+            sectionList &= Field("Name", TrimNull1(Text.Encoding.ASCII.GetString(name))) &
+                Field("VirtualSize", Hex(Sections(2, i))) & Field("VirtualAddress", Hex(Sections(3, i))) &
+                Field("SizeOfRawData", Hex(Sections(4, i))) & Field("PointerToRawData", Hex(Sections(5, i))) &
+                Field("PointerToRelocations", Hex(Sections(6, i))) & Field("PointerToLinenumbers", Hex(Sections(7, i))) &
+                Field("NumberOfRelocations", Sections(8, i) And &HFFFF) &
+                Field("NumberOfLinenumbers", (Sections(8, i) >> 16) And &HFFFF) &
+                Field("Characteristics", Hex(Sections(9, i))) & FlagNames(Sections(9, i), Section_Characteristics_flags) & vbCrLf
+        Next
+        report &= Part("SECTIONS", sectionList)
+
+        Return report
+    End Function
+
+    ''' <summary>
+    ''' The names of the flags set in value, one a line under the value. The ALIGN entries are
+    ''' values of the field under mask F00000, matched on that field alone; MEM WRITE is bit 31,
+    ''' seen through Ulon1.
+    ''' </summary>
+    Private Function FlagNames(value As Integer, table As Dictionary(Of String, String)) As String
+        Dim names As String = ""
+        For Each flag In table
+            Dim bits As Integer = Convert.ToInt32(flag.Key, 16)
+            Dim isSet As Boolean
+            If (bits And &HF00000) <> 0 Then
+                isSet = (value And &HF00000) = bits
+            ElseIf bits = &H80000000 Then
+                isSet = Ulon1(value) = 1
+            Else
+                isSet = (value And bits) <> 0
+            End If
+            If isSet Then names &= Space(19) & flag.Value & vbCrLf
+        Next
+        Return names
     End Function
 
     ''' <summary>One report line: the name padded to 17 characters, ": " and the value.</summary>
