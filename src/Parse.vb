@@ -156,7 +156,87 @@ Partial Module Module1
         Next
         report &= Part("SECTIONS", sectionList)
 
+        isImport = directoryRva(2) <> 0
+        If isImport Then
+            dataLoc = Get_Fileoffset(directoryRva(2), Sections)
+            dataLength = directorySize(2)
+            report &= Part("IMPORTS", ReadImports(f1))
+        End If
+        If directoryRva(1) <> 0 Then report &= Part("EXPORTS", ReadExports(f1, Get_Fileoffset(directoryRva(1), Sections)))
+        report &= Part("DEMANGLED NAMES", getFile2(Chr(34) & fileName & Chr(34)))
+
         Return report
+    End Function
+
+    ''' <summary>
+    ''' Each import descriptor from dataLoc on, until the all-zero one: the DLL's name, then its
+    ''' functions from the lookup table (the IAT where that is 0), by name and hint or by ordinal.
+    ''' </summary>
+    Private Function ReadImports(f1 As BinaryReader) As String
+        Dim importList As String = ""
+        Dim descriptor As Long = dataLoc
+        Do
+            f1.BaseStream.Position = descriptor
+            dll.ImportLookupTableRVA = f1.ReadInt32()
+            dll.TimeDateStamp = f1.ReadInt32()
+            dll.ForwarderChain = f1.ReadInt32()
+            dll.NameRVA = f1.ReadInt32()
+            dll.ImportAddressTableRVA = f1.ReadInt32()
+            If dll.ImportLookupTableRVA = 0 And dll.TimeDateStamp = 0 And dll.ForwarderChain = 0 And dll.NameRVA = 0 And dll.ImportAddressTableRVA = 0 Then Exit Do
+            descriptor += 20
+
+            f1.BaseStream.Position = Get_Fileoffset(dll.NameRVA, Sections)
+            importList &= ReadString(f1) & vbCrLf
+            Dim thunk As Long = Get_Fileoffset(If(dll.ImportLookupTableRVA <> 0, dll.ImportLookupTableRVA, dll.ImportAddressTableRVA), Sections)
+            Do
+                f1.BaseStream.Position = thunk
+                ' 4-byte entries in PE32, 8-byte in PE32+; the top bit set means an ordinal.
+                Dim entry As Long = If(plus, f1.ReadInt64(), f1.ReadInt32())
+                If entry = 0 Then Exit Do
+                thunk += If(plus, 8, 4)
+                If entry < 0 Then
+                    importList &= Space(19) & "Ordinal " & (entry And &HFFFF) & vbCrLf
+                Else
+                    f1.BaseStream.Position = Get_Fileoffset(entry And &H7FFFFFFF, Sections)
+                    Dim hint As Integer = f1.ReadUInt16()
+                    importList &= Space(19) & ReadString(f1) & "  (hint " & hint & ")" & vbCrLf
+                End If
+            Loop
+        Loop
+        Return importList
+    End Function
+
+    ''' <summary>The export directory at the file offset given, then each named export.</summary>
+    Private Function ReadExports(f1 As BinaryReader, offset As Integer) As String
+        Dim directory As Header2
+        f1.BaseStream.Position = offset
+        directory.Characteristics = f1.ReadInt32()
+        directory.TimeDateStamp = f1.ReadInt32()
+        directory.MajorVersion = f1.ReadInt16()
+        directory.MinorVersion = f1.ReadInt16()
+        directory.NAMEBase = f1.ReadInt32()
+        directory.OrdinalBase = f1.ReadInt32()
+        directory.NumberOfFunctions = f1.ReadInt32()
+        directory.NumberOfNames = f1.ReadInt32()
+        directory.AddressOfFunctions = f1.ReadInt32()
+        directory.AddressOfNames = f1.ReadInt32()
+        directory.AddressOfNameOrdinals = f1.ReadInt32()
+
+        f1.BaseStream.Position = Get_Fileoffset(directory.NAMEBase, Sections)
+        Dim exports As String = Field("Name", ReadString(f1)) &
+            Field("TimeDateStamp", Hex(directory.TimeDateStamp) & "  " & UnixTimeStampToDateTime(directory.TimeDateStamp And &HFFFFFFFFL)) &
+            Field("OrdinalBase", directory.OrdinalBase) & Field("NumberOfFunctions", directory.NumberOfFunctions) &
+            Field("NumberOfNames", directory.NumberOfNames)
+        For i As Integer = 0 To directory.NumberOfNames - 1
+            f1.BaseStream.Position = Get_Fileoffset(directory.AddressOfNameOrdinals, Sections) + 2 * i
+            Dim index As Integer = f1.ReadUInt16()
+            f1.BaseStream.Position = Get_Fileoffset(directory.AddressOfFunctions, Sections) + 4 * index
+            Dim rva As Integer = f1.ReadInt32()
+            f1.BaseStream.Position = Get_Fileoffset(directory.AddressOfNames, Sections) + 4 * i
+            f1.BaseStream.Position = Get_Fileoffset(f1.ReadInt32(), Sections)
+            exports &= Field("Ordinal " & (directory.OrdinalBase + index), Hex(rva) & "  " & ReadString(f1))
+        Next
+        Return exports
     End Function
 
     ''' <summary>
