@@ -68,7 +68,7 @@ Module Module1
         Dim typ16_256 As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &H8, &H0, &H0, &H16, &H0, &H0, &H0}
         Dim typ16_256A As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HE8, &H2, &H0, &H0, &H16, &H0, &H0, &H0}
         Dim typ16_monoB As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &H30, &H1, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ32_4 As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &HC, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim typ32_4 As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H68, &H4, &H0, &H0, &H16, &H0, &H0, &H0}
         Dim typ32_16 As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H68, &H3, &H0, &H0, &H16, &H0, &H0, &H0}
         Dim typ32_256 As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H68, &H5, &H0, &H0, &H16, &H0, &H0, &H0}
         Dim typ32_mono As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H28, &H1, &H0, &H0, &H16, &H0, &H0, &H0}
@@ -187,7 +187,7 @@ Module Module1
                         End If
                     ElseIf dat1(i1 + 14) = 32 Then
                         Countpic = Countpic + 1
-                        Dim length As Integer = 3240
+                        Dim length As Integer = 1128
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, length)
 

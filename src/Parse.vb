@@ -165,6 +165,29 @@ Partial Module Module1
         If directoryRva(1) <> 0 Then report &= Part("EXPORTS", ReadExports(f1, Get_Fileoffset(directoryRva(1), Sections)))
         report &= Part("DEMANGLED NAMES", getFile2(Chr(34) & fileName & Chr(34)))
 
+        _peFile = New PeNet.PeFile(fileName)
+        Dim resources As String = SetResources(_peFile)
+        If isResources Then
+            Dim folder As String = fi.DirectoryName & "\" & fi.Name & "_Resource"
+            isWrited = False
+            Try
+                Directory.CreateDirectory(folder)
+                RipDIB(fileName)
+                RipBMP(fileName)
+            Catch ex As Exception When TypeOf ex Is IOException Or TypeOf ex Is UnauthorizedAccessException
+                ' Where the folder beside the file can't be made or written, it goes under the
+                ' program's folder.
+                isWrited = True
+                folder = Application.StartupPath & "\" & fi.Name & "_Resource"
+                Directory.CreateDirectory(folder)
+                RipDIB(fileName)
+                RipBMP(fileName)
+            End Try
+            resources &= Field("Saved to", folder) & Field("Icons (.ico)", Directory.GetFiles(folder, "*.ico").Length) &
+                Field("Bitmaps (.bmp)", Directory.GetFiles(folder, "*.bmp").Length)
+        End If
+        report &= Part("RESOURCES", resources)
+
         Return report
     End Function
 
