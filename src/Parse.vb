@@ -37,6 +37,7 @@ Partial Module Module1
                     Field("e_ip", Hex(E_ip)) & Field("e_cs", Hex(E_cs)) & Field("e_lfarlc", Hex(E_lfarlc)) &
                     Field("e_ovno", E_ovno) & Field("e_res", E_res2) & Field("e_lfanew", Hex(E_lfanew)))
                 If Signature = "PE" Then report &= ParsePE(f1)
+                If Signature = "NE" Then report &= ParseNE(f1)
             End If
         End Using
 
@@ -260,6 +261,128 @@ Partial Module Module1
             exports &= Field("Ordinal " & (directory.OrdinalBase + index), Hex(rva) & "  " & ReadString(f1))
         Next
         Return exports
+    End Function
+
+    ''' <summary>
+    ''' The NE parts: the 64-byte header at e_lfanew, whose table offsets count from it (but
+    ''' ne_nrestab, which counts from the file's start); the module name and description, the
+    ''' imported modules, the exported names with their entries, and the version data.
+    ''' </summary>
+    Private Function ParseNE(f1 As BinaryReader) As String
+        f1.BaseStream.Position = E_lfanew
+        ne_magic = f1.ReadChars(2)
+        ne_ver = f1.ReadByte()
+        ne_rev = f1.ReadByte()
+        ne_enttab = f1.ReadInt16()
+        ne_cbenttab = f1.ReadInt16()
+        ne_crc = f1.ReadInt32()
+        ne_pflag = f1.ReadByte()
+        ne_aflag = f1.ReadByte()
+        ne_autodata = f1.ReadInt16()
+        ne_heap = f1.ReadInt16()
+        ne_stack = f1.ReadInt16()
+        ' CS:IP and SS:SP are stored IP first, then CS; SP, then SS.
+        ne_ip = f1.ReadInt16()
+        ne_cs = f1.ReadInt16()
+        ne_sp = f1.ReadInt16()
+        ne_ss = f1.ReadInt16()
+        ne_cseg = f1.ReadInt16()
+        ne_cmod = f1.ReadInt16()
+        ne_cbnrestab = f1.ReadInt16()
+        ne_segtab = f1.ReadInt16()
+        ne_rsrctab = f1.ReadInt16()
+        ne_restab = f1.ReadInt16()
+        ne_modtab = f1.ReadInt16()
+        ne_imptab = f1.ReadInt16()
+        ne_nrestab = f1.ReadInt32()
+        ne_cmovent = f1.ReadInt16()
+        ne_align = f1.ReadInt16()
+        ne_cres = f1.ReadInt16()
+        ne_exetyp = f1.ReadByte()
+        ne_flagsothers = f1.ReadByte()
+        ne_pretthunks = f1.ReadInt16()
+        ne_psegrefbytes = f1.ReadInt16()
+        ne_swaparea = f1.ReadInt16()
+        ne_expvermin = f1.ReadByte()
+        ne_expvermax = f1.ReadByte()
+
+        Dim report As String = Part("NE HEADER", Field("ne_magic", ne_magic) & Field("ne_ver", ne_ver) & Field("ne_rev", ne_rev) &
+            Field("ne_enttab", Hex(ne_enttab)) & Field("ne_cbenttab", ne_cbenttab) & Field("ne_crc", Hex(ne_crc)) &
+            Field("ne_pflag", Hex(ne_pflag)) & Field("ne_aflag", Hex(ne_aflag)) & Field("ne_autodata", ne_autodata) &
+            Field("ne_heap", Hex(ne_heap)) & Field("ne_stack", Hex(ne_stack)) & Field("ne_cs", Hex(ne_cs)) &
+            Field("ne_ip", Hex(ne_ip)) & Field("ne_ss", Hex(ne_ss)) & Field("ne_sp", Hex(ne_sp)) &
+            Field("ne_cseg", ne_cseg) & Field("ne_cmod", ne_cmod) & Field("ne_cbnrestab", ne_cbnrestab) &
+            Field("ne_segtab", Hex(ne_segtab)) & Field("ne_rsrctab", Hex(ne_rsrctab)) & Field("ne_restab", Hex(ne_restab)) &
+            Field("ne_modtab", Hex(ne_modtab)) & Field("ne_imptab", Hex(ne_imptab)) & Field("ne_nrestab", Hex(ne_nrestab)) &
+            Field("ne_cmovent", ne_cmovent) & Field("ne_align", ne_align) & Field("ne_cres", ne_cres) &
+            Field("ne_exetyp", Hex(ne_exetyp)) & Field("ne_flagsothers", Hex(ne_flagsothers)) &
+            Field("ne_pretthunks", Hex(ne_pretthunks)) & Field("ne_psegrefbytes", Hex(ne_psegrefbytes)) &
+            Field("ne_swaparea", Hex(ne_swaparea)) & Field("ne_expvermin", ne_expvermin) & Field("ne_expvermax", ne_expvermax))
+
+        ' The entry table: bundles of a count and a segment indicator (0 unused, FF movable, else
+        ' the fixed segment); ordinals count from 1 across the bundles.
+        Dim entries(0) As Entry
+        Dim ordinal As Integer = 1
+        f1.BaseStream.Position = E_lfanew + ne_enttab
+        Do While f1.BaseStream.Position < E_lfanew + ne_enttab + ne_cbenttab
+            Dim count As Integer = f1.ReadByte()
+            If count = 0 Then Exit Do
+            Dim segment As Byte = f1.ReadByte()
+            ReDim Preserve entries(ordinal + count - 1)
+            For i As Integer = 1 To count
+                If segment = &HFF Then
+                    entries(ordinal).flags = f1.ReadByte()
+                    f1.ReadInt16() ' INT 3Fh
+                    entries(ordinal).segment = f1.ReadByte()
+                    entries(ordinal).offset = f1.ReadUInt16()
+                ElseIf segment <> 0 Then
+                    entries(ordinal).flags = f1.ReadByte()
+                    entries(ordinal).segment = segment
+                    entries(ordinal).offset = f1.ReadUInt16()
+                End If
+                ordinal += 1
+            Next
+        Loop
+
+        ' The resident and non-resident names: the first of each is the module name and the
+        ' description, the others are exports by ordinal.
+        Dim moduleName As String = ""
+        Dim description As String = ""
+        Dim exportList As String = ""
+        Dim tables() As Integer = {E_lfanew + ne_restab, ne_nrestab}
+        For t As Integer = 0 To 1
+            f1.BaseStream.Position = tables(t)
+            Dim first As Boolean = True
+            Do
+                Dim length As Integer = f1.ReadByte()
+                If length = 0 Then Exit Do
+                Dim name As String = Text.Encoding.ASCII.GetString(f1.ReadBytes(length))
+                ordinal = f1.ReadUInt16()
+                If first And t = 1 Then
+                    description = name
+                ElseIf first Then
+                    moduleName = name
+                Else
+                    If ordinal < entries.Length Then entries(ordinal).name = name
+                    exportList &= Field("Ordinal " & ordinal, name & If(ordinal < entries.Length, "  " & entries(ordinal).segment & ":" & Hex(entries(ordinal).offset), ""))
+                End If
+                first = False
+            Loop
+        Next
+        report &= Part("MODULE", Field("Module name", moduleName) & Field("Description", description))
+
+        ' The module-reference table holds offsets into the length-prefixed imported names.
+        Dim importList As String = ""
+        ReDim Name(Math.Max(ne_cmod - 1, 0))
+        For i As Integer = 0 To ne_cmod - 1
+            f1.BaseStream.Position = E_lfanew + ne_modtab + 2 * i
+            f1.BaseStream.Position = E_lfanew + ne_imptab + f1.ReadUInt16()
+            Name(i) = Text.Encoding.ASCII.GetString(f1.ReadBytes(f1.ReadByte()))
+            importList &= Name(i) & vbCrLf
+        Next
+        report &= Part("IMPORTS", importList) & Part("EXPORTS", exportList) & Part("VERSION", GetFileVersionA())
+
+        Return report
     End Function
 
     ''' <summary>
