@@ -41,6 +41,10 @@ Partial Module Module1
             End If
         End Using
 
+        ' Every file, an MZ-less one too, gets the parts that read the whole file.
+        InterruptString = GetInterrupts()
+        report &= Part("DOS INTERRUPTS", InterruptString)
+
         Return report
     End Function
 
