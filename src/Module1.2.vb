@@ -208,8 +208,9 @@ Partial Module Module1
     Private Function getCLSID() As Object
         Dim input() As Byte = My.Computer.FileSystem.ReadAllBytes(fileName)
         ' ASCII decoding gives one character per byte, so the 1-based InStr position p matches
-        ' input(p - 1). This keeps the string searches and the byte scans aligned.
-        Dim allText As String = System.Text.Encoding.ASCII.GetString(input)
+        ' input(p - 1). This keeps the string searches and the byte scans aligned. It is
+        ' upper-cased once here, not again for every search below.
+        Dim allText As String = UCase(System.Text.Encoding.ASCII.GetString(input))
 
         Dim pos As Integer
         Dim nextPos As Integer
@@ -228,7 +229,7 @@ Partial Module Module1
         nextPos = 1
         nextEnd = 0
         Do
-            pos = InStr(nextPos, UCase(allText), "CLSID")
+            pos = InStr(nextPos, allText, "CLSID")
 
             If pos > 0 Then
                 numCLSIDone += 1
@@ -284,11 +285,11 @@ Partial Module Module1
         nextEnd = 0
 
         Do
-            pos = InStr(nextPos, UCase(allText), "{")
+            pos = InStr(nextPos, allText, "{")
 
             If pos > 0 Then
-                pos070 = InStr(pos, UCase(allText), "}")
-                line = ""
+                pos070 = InStr(pos, allText, "}")
+                line = "" : end070pos = 0
                 ' A braced GUID in 8-4-4-4-12 hex form is 38 characters long, so its closing brace
                 ' lies 37 characters after the opening one.
                 If pos070 - pos = 37 Then
@@ -327,7 +328,9 @@ Partial Module Module1
                     End If
                 End If
 
-                If end070pos = Nothing Then Exit Do
+                ' Only a GUID whose run reaches the end of the file leaves end070pos at 0 and ends
+                ' the search; a brace that opens no GUID leaves line empty.
+                If line <> "" And end070pos = Nothing Then Exit Do
 
                 If line <> "" Then
                     nextPos = end070pos + 2
@@ -352,7 +355,7 @@ Partial Module Module1
         section = ""
         nextEnd = 0
         Do
-            pos = InStr(nextPos, UCase(allText), MakeUni("CLSID"))
+            pos = InStr(nextPos, allText, MakeUni("CLSID"))
 
             If pos > 0 Then
                 numCLSIDone += 1
@@ -404,11 +407,11 @@ Partial Module Module1
         section = ""
         nextEnd = 0
         Do
-            pos = InStr(nextPos, UCase(allText), "{" & vbNullChar)
+            pos = InStr(nextPos, allText, "{" & vbNullChar)
 
             If pos > 0 Then
-                pos070 = InStr(pos, UCase(allText), "}" & vbNullChar)
-                line = ""
+                pos070 = InStr(pos, allText, "}" & vbNullChar)
+                line = "" : pos00 = 0
 
                 ' Each character here takes two bytes, so the same GUID spans 74 bytes from brace
                 ' to brace.
@@ -441,11 +444,12 @@ Partial Module Module1
                     Next cl
 
                     If inClsid0 = 0 Then
-                        If line.Length > 74 Then section &= line & vbCrLf
+                        ' line holds one character per two bytes, so the rule is the ASCII pass's.
+                        If line.Length > 37 Then section &= line & vbCrLf
                     End If
                 End If
 
-                If pos00 = Nothing Then Exit Do
+                If line <> "" And pos00 = Nothing Then Exit Do
 
                 If line <> "" Then
                     nextPos = pos00 + 2

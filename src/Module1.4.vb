@@ -635,12 +635,12 @@ Partial Module Module1
     End Function
 
     ''' <summary>
-    ''' Encoding.Default maps each byte to one character for single-byte code pages, so Mid
-    ''' positions follow bytes.
+    ''' The single-byte code page 1252 maps each byte to one character, so Mid positions follow
+    ''' bytes and byte 255 is Chr(255). (Encoding.Default is UTF-8 under Mono.)
     ''' </summary>
     Public Function GetMessages(fil1 As String) As String
         Dim FileBytes() As Byte = File.ReadAllBytes(fil1)
-        Dim fileString As String = System.Text.Encoding.Default.GetString(FileBytes)
+        Dim fileString As String = System.Text.Encoding.GetEncoding(1252).GetString(FileBytes)
         Dim result As String = ""
         Dim n1 As Integer, n2 As Integer
         Dim Msg As String

@@ -42,8 +42,19 @@ Partial Module Module1
         End Using
 
         ' Every file, an MZ-less one too, gets the parts that read the whole file.
+        report &= Part("MESSAGES", GetMessages(fileName))
         InterruptString = GetInterrupts()
         report &= Part("DOS INTERRUPTS", InterruptString)
+        CLSIDString = getCLSID()
+        report &= Part("CLSID", CLSIDString)
+        DesktopString = getDESKTOP()
+        report &= Part("INI AND SHELL KEYWORDS", DesktopString)
+        StringsString = getStrings()
+        report &= Part("STRINGS", StringsString)
+        TextString = getText()
+        report &= Part("TEXT", TextString)
+        UnicodeString = getUnicode()
+        report &= Part("UNICODE", UnicodeString)
 
         Return report
     End Function
@@ -192,6 +203,10 @@ Partial Module Module1
                 Field("Bitmaps (.bmp)", Directory.GetFiles(folder, "*.bmp").Length)
         End If
         report &= Part("RESOURCES", resources)
+
+        FileVersionString = GetFileVersion()
+        FileVersionString2 = GetFileVersion2()
+        report &= Part("VERSION", FileVersionString & If(FileVersionString <> "" And FileVersionString2 <> "", vbCrLf, "") & FileVersionString2)
 
         Return report
     End Function
