@@ -12,10 +12,15 @@ Public Class ReportTests
     End Function
 
     Friend Shared Function Report(bytes() As Byte, Optional name As String = "input.bin") As String
+        Return Report(Save(bytes, name))
+    End Function
+
+    ''' <summary>Writes the bytes to a file of that name in a new folder and returns its path.</summary>
+    Friend Shared Function Save(bytes() As Byte, name As String) As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "peparser-tests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         File.WriteAllBytes(Path.Combine(folder, name), bytes)
-        Return Report(Path.Combine(folder, name))
+        Return Path.Combine(folder, name)
     End Function
 
     Private Shared Function Hash(algorithm As Security.Cryptography.HashAlgorithm, bytes() As Byte) As String
