@@ -270,12 +270,15 @@ Partial Module Module1
             Field("TimeDateStamp", Hex(directory.TimeDateStamp) & "  " & UnixTimeStampToDateTime(directory.TimeDateStamp And &HFFFFFFFFL)) &
             Field("OrdinalBase", directory.OrdinalBase) & Field("NumberOfFunctions", directory.NumberOfFunctions) &
             Field("NumberOfNames", directory.NumberOfNames)
+        Dim nameOrdinals As Integer = Get_Fileoffset(directory.AddressOfNameOrdinals, Sections)
+        Dim functions As Integer = Get_Fileoffset(directory.AddressOfFunctions, Sections)
+        Dim names As Integer = Get_Fileoffset(directory.AddressOfNames, Sections)
         For i As Integer = 0 To directory.NumberOfNames - 1
-            f1.BaseStream.Position = Get_Fileoffset(directory.AddressOfNameOrdinals, Sections) + 2 * i
+            f1.BaseStream.Position = nameOrdinals + 2 * i
             Dim index As Integer = f1.ReadUInt16()
-            f1.BaseStream.Position = Get_Fileoffset(directory.AddressOfFunctions, Sections) + 4 * index
+            f1.BaseStream.Position = functions + 4 * index
             Dim rva As Integer = f1.ReadInt32()
-            f1.BaseStream.Position = Get_Fileoffset(directory.AddressOfNames, Sections) + 4 * i
+            f1.BaseStream.Position = names + 4 * i
             f1.BaseStream.Position = Get_Fileoffset(f1.ReadInt32(), Sections)
             exports &= Field("Ordinal " & (directory.OrdinalBase + index), Hex(rva) & "  " & ReadString(f1))
         Next
@@ -349,14 +352,15 @@ Partial Module Module1
             Dim segment As Byte = f1.ReadByte()
             ReDim Preserve entries(ordinal + count - 1)
             For i As Integer = 1 To count
-                If segment = &HFF Then
+                If segment <> 0 Then
                     entries(ordinal).flags = f1.ReadByte()
-                    f1.ReadInt16() ' INT 3Fh
-                    entries(ordinal).segment = f1.ReadByte()
-                    entries(ordinal).offset = f1.ReadUInt16()
-                ElseIf segment <> 0 Then
-                    entries(ordinal).flags = f1.ReadByte()
-                    entries(ordinal).segment = segment
+                    ' A movable entry holds INT 3Fh and its own segment; a fixed one is in the bundle's.
+                    If segment = &HFF Then
+                        f1.ReadInt16()
+                        entries(ordinal).segment = f1.ReadByte()
+                    Else
+                        entries(ordinal).segment = segment
+                    End If
                     entries(ordinal).offset = f1.ReadUInt16()
                 End If
                 ordinal += 1
@@ -382,7 +386,6 @@ Partial Module Module1
                 ElseIf first Then
                     moduleName = name
                 Else
-                    If ordinal < entries.Length Then entries(ordinal).name = name
                     exportList &= Field("Ordinal " & ordinal, name & If(ordinal < entries.Length, "  " & entries(ordinal).segment & ":" & Hex(entries(ordinal).offset), ""))
                 End If
                 first = False
