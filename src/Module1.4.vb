@@ -388,9 +388,8 @@ Partial Module Module1
 
         If resources IsNot Nothing Then
 
-            ' Only ID entries are counted, yet Do ... Loop Until runs once even when counter is
-            ' -1.
-            Dim counter As Integer = resources.NumberOfIdEntries - 1
+            ' Named and ID entries alike; Do ... Loop Until runs once even when counter is -1.
+            Dim counter As Integer = resources.DirectoryEntries.Length - 1
             Dim resourceIndex As Integer = 0
 
             ReDim Preserve PEResource3(resources.DirectoryEntries.Length)
@@ -415,7 +414,7 @@ Partial Module Module1
                 If resources.DirectoryEntries(resourceIndex).ResolvedName = "" Then
                     result &= "unknown2      "
                 Else
-                    result &= resources.DirectoryEntries(resourceIndex).ResolvedName & Space(14 - Len(resources.DirectoryEntries(resourceIndex).ResolvedName))
+                    result &= resources.DirectoryEntries(resourceIndex).ResolvedName & Space(Math.Max(1, 14 - Len(resources.DirectoryEntries(resourceIndex).ResolvedName)))
                 End If
                 result &= Resource(n, 1).ToString & vbCrLf
 
