@@ -650,17 +650,19 @@ Partial Module Module1
             ' Skips the 8 characters of "<<NMSG>>".
             n1 = n1 + 8
 
-            Do
+            ' The end of the text ends the scan too, where there is no Chr(255).
+            Do While n1 <= Len(fileString)
                 AscW(Mid(fileString, n1, 1))
                 ' When the second character is zero, the first two are skipped before the text is
                 ' read.
-                If AscW(Mid(fileString, n1 + 1, 1)) = 0 Then n1 = n1 + 2
+                If Mid(fileString, n1 + 1, 1) = Chr(0) Then n1 = n1 + 2
                 Msg = ""
                 Do
                     Select Case Mid(fileString, n1, 1)
-                        ' Chr(255) ends the whole scan; a zero ends only the current message, and
-                        ' CR and LF are dropped.
+                        ' Chr(255) ends the whole scan; a zero or the end of the text ends only the
+                        ' current message, and CR and LF are dropped.
                         Case Chr(255) : n2 = 1 : Exit Do
+                        Case "" : Exit Do
                         Case Chr(0), vbLf, vbCr : n1 = n1 + 1 : If Mid(fileString, n1 - 1, 1) = Chr(0) Then Exit Do
                         Case Else : Msg = Msg & Mid(fileString, n1, 1) : n1 = n1 + 1 : If Mid(fileString, n1 - 1, 1) = Chr(0) Then Exit Do
                     End Select

@@ -54,4 +54,15 @@ Public Class ScanTests
         Assert.Contains("UNICODE" & vbCrLf & "{0002DF01-0000-0000-C000-000000000046}" & vbCrLf & "system\win.ini" & vbCrLf & "UTF-16 words" & vbCrLf, text)
     End Sub
 
+    <Fact>
+    Public Sub MessagesWithoutEndMarkEndWithTheFile()
+        ' The last message runs to the end of the file, or ends in zeros there.
+        For Each last In {"R6001 no end", "R6001 null pointer" & Chr(0) & Chr(0)}
+            Dim file As String = ReportTests.Save(Ascii("<<NMSG>>" & Chr(0) & Chr(0) & "R6000" & Chr(0) & last), "input.bin")
+            Dim scan = Threading.Tasks.Task.Run(Function() Module1.GetMessages(file))
+            Assert.True(scan.Wait(10000), "The scan did not end.")
+            Assert.Equal("R6000" & vbCrLf & Space(19) & last.TrimEnd(Chr(0)) & vbCrLf, scan.Result)
+        Next
+    End Sub
+
 End Class
