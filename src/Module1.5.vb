@@ -74,9 +74,10 @@ Module Module1
         Dim typ32_mono As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H28, &H1, &H0, &H0, &H16, &H0, &H0, &H0}
         Dim typ32_ As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &HB0, &H0, &H0, &H0, &H16, &H0, &H0, &H0}
         Dim Countpic As Integer = 0
-        For i1 = 0 To dat1.GetUpperBound(0) - 4
+        For i1 = 0 To dat1.GetUpperBound(0) - 14
             ' A candidate block starts with the little-endian 32-bit value 40. The scan moves one
-            ' byte at a time, so bytes inside an already saved block are tested again.
+            ' byte at a time, so bytes inside an already saved block are tested again. The tests
+            ' read up to 14 bytes past i1, so the scan stops 14 bytes before the last one.
             If dat1(i1) = &H28 And dat1(i1 + 1) = 0 And dat1(i1 + 2) = 0 And dat1(i1 + 3) = 0 Then
                 ' VB And/Or do not short-circuit, so every indexed byte on this line is read
                 ' whenever it runs. A width byte of 16 can only match here and a width byte of 32
@@ -86,7 +87,7 @@ Module Module1
                         Countpic = Countpic + 1
                         Dim length As Integer = 296
                         ReDim output(length - 1)
-                        Array.Copy(dat1, i1, output, 0, length)
+                        Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
                         ' Prepending the 22-byte prefix shifts every byte of the copied block by
                         ' 22, so block offset k lands at output(22 + k). Offsets 4 and 8 therefore
                         ' read back as output(26) and output(30) below.
@@ -103,9 +104,9 @@ Module Module1
                             output(30) = bith - 256 * Int(bith / 256)
                         End If
                         Dim i2 As Integer
-                        ' Output is 22 + 296 = 318 bytes, so this clears the last 72 bytes (246 to
-                        ' 317).
-                        For i2 = 246 To output.Length - 1
+                        ' Output is 22 + 296 = 318 bytes; the mask, its last 64 bytes (254 to 317),
+                        ' is cleared.
+                        For i2 = 254 To output.Length - 1
                             output(i2) = 0
                         Next
                         ' When isWrited is False, the folder is taken beside the scanned file;
@@ -120,7 +121,7 @@ Module Module1
                         Countpic = Countpic + 1
                         Dim length As Integer = 176
                         ReDim output(length - 1)
-                        Array.Copy(dat1, i1, output, 0, length)
+                        Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
                         output = typ32_.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
@@ -139,7 +140,7 @@ Module Module1
                         Countpic = Countpic + 1
                         Dim length As Integer = 1384
                         ReDim output(length - 1)
-                        Array.Copy(dat1, i1, output, 0, length)
+                        Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
                         output = typ32_256.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
@@ -150,9 +151,9 @@ Module Module1
                             output(30) = bith - 256 * Int(bith / 256)
                         End If
                         Dim i2 As Integer
-                        ' Output is 22 + 1384 = 1406 bytes, so the last 72 bytes (1334 to 1405)
-                        ' are cleared.
-                        For i2 = 1334 To output.Length - 1
+                        ' Output is 22 + 1384 = 1406 bytes; the mask, its last 64 bytes (1342 to
+                        ' 1405), is cleared.
+                        For i2 = 1342 To output.Length - 1
                             output(i2) = 0
                         Next
                         If isWrited = False Then
@@ -164,7 +165,7 @@ Module Module1
                         Countpic = Countpic + 1
                         Dim length As Integer = 872
                         ReDim output(length - 1)
-                        Array.Copy(dat1, i1, output, 0, length)
+                        Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
                         output = typ32_16.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
@@ -175,9 +176,9 @@ Module Module1
                             output(30) = bith - 256 * Int(bith / 256)
                         End If
                         Dim i2 As Integer
-                        ' Output is 22 + 872 = 894 bytes, so the last 70 bytes (824 to 893) are
-                        ' cleared.
-                        For i2 = 824 To output.Length - 1
+                        ' Output is 22 + 872 = 894 bytes; the mask, its last 64 bytes (830 to 893),
+                        ' is cleared.
+                        For i2 = 830 To output.Length - 1
                             output(i2) = 0
                         Next
                         If isWrited = False Then
@@ -189,7 +190,7 @@ Module Module1
                         Countpic = Countpic + 1
                         Dim length As Integer = 1128
                         ReDim output(length - 1)
-                        Array.Copy(dat1, i1, output, 0, length)
+                        Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
                         output = typ32_4.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
@@ -221,7 +222,7 @@ Module Module1
                         Countpic = Countpic + 1
                         Dim length As Integer = 744
                         ReDim output(length - 1)
-                        Array.Copy(dat1, i1, output, 0, length)
+                        Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
                         output = typ16_256A.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
@@ -241,9 +242,9 @@ Module Module1
                             System.IO.File.WriteAllBytes(Application.StartupPath & "\" & fi.Name & "_Resource\rip" & Countpic.ToString & ".ico", output)
                         End If
                         Dim i2 As Integer
-                        ' Output is 22 + 744 = 766 bytes, so the last 136 bytes (630 to 765) are
-                        ' cleared.
-                        For i2 = 630 To output.Length - 1
+                        ' Output is 22 + 744 = 766 bytes; the mask, its last 128 bytes (638 to 765),
+                        ' is cleared.
+                        For i2 = 638 To output.Length - 1
                             output(i2) = 0
                         Next
                         If isWrited = False Then
@@ -254,8 +255,8 @@ Module Module1
                     ElseIf dat1(i1 + 14) = 1 Then
                         Countpic = Countpic + 1
                         Dim length As Integer = 304
-                        ' Only this branch shortens the copy to the bytes left in the file. Every
-                        ' other branch needs its full fixed length available after i1.
+                        ' Only this branch shortens the block to the bytes left in the file. Every
+                        ' other branch copies what is left and keeps its fixed length, zero-filled.
                         If i1 + length > dat1.Length Then
                             length = dat1.Length - i1
                         End If
@@ -279,7 +280,7 @@ Module Module1
                         Countpic = Countpic + 1
                         Dim length As Integer = 2216
                         ReDim output(length - 1)
-                        Array.Copy(dat1, i1, output, 0, length)
+                        Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
                         output = typ16_256.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
@@ -290,9 +291,9 @@ Module Module1
                             output(30) = bith - 256 * Int(bith / 256)
                         End If
                         Dim i2 As Integer
-                        ' Output is 22 + 2216 = 2238 bytes, so everything from 1136 on (1102
-                        ' bytes) is cleared.
-                        For i2 = 1136 To output.Length - 1
+                        ' Output is 22 + 2216 = 2238 bytes; the mask, its last 128 bytes (2110 to
+                        ' 2237), is cleared.
+                        For i2 = 2110 To output.Length - 1
                             output(i2) = 0
                         Next
                         If isWrited = False Then
@@ -304,7 +305,7 @@ Module Module1
                         Countpic = Countpic + 1
                         Dim length As Integer = 3240
                         ReDim output(length - 1)
-                        Array.Copy(dat1, i1, output, 0, length)
+                        Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
                         output = typ16_16.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
@@ -323,7 +324,7 @@ Module Module1
                         Countpic = Countpic + 1
                         Dim length As Integer = 4264
                         ReDim output(length - 1)
-                        Array.Copy(dat1, i1, output, 0, length)
+                        Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
                         output = typ16_4.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
@@ -367,15 +368,15 @@ Module Module1
         dat1 = IO.File.ReadAllBytes(fil1)
         Dim i1, len1, offb As Integer
         Dim Countpic As Integer = 0
-        For i1 = 0 To dat1.GetUpperBound(0) - 4
+        For i1 = 0 To dat1.GetUpperBound(0) - 14
             ' DoEvents runs on every byte so the form keeps processing messages during the scan.
             ' This also means UI events can run in the middle of the loop.
             Application.DoEvents()
             If Chr(dat1(i1)) = "B" And Chr(dat1(i1 + 1)) = "M" Then
                 ' Only three bytes of the size field are summed, so byte 5 must be zero. This
-                ' limits len1 to below 16,777,216.
+                ' limits len1 to below 16,777,216. The block must fit in the bytes from i1 on.
                 len1 = (dat1(i1 + 2)) + (dat1(i1 + 3)) * 256 + (dat1(i1 + 4)) * 65536
-                If len1 < dat1.Length And dat1(i1 + 5) = 0 And offb < dat1.Length Then
+                If len1 <= dat1.Length - i1 And dat1(i1 + 5) = 0 And offb < dat1.Length Then
                     ' Offset 14 is the first byte after the 14-byte file header, and 40 there
                     ' marks the header type accepted.
                     If dat1(i1 + 14) = 40 Then
