@@ -605,8 +605,8 @@ Partial Module Module1
         For Each p1 In GetType(FileVersionInfo).GetProperties()
             Try
 
-                If p1.GetValue(FVI).ToString = "False" And p1.GetValue(FVI).ToString = "True" And p1.GetValue(FVI).ToString = "" Then
-                    If p1.GetValue(FVI).ToString = "0" And p1.GetValue(FVI).ToString = "0" And p1.Name = "FileName" Then
+                If p1.GetValue(FVI).ToString <> "False" And p1.GetValue(FVI).ToString <> "True" And p1.GetValue(FVI).ToString <> "" Then
+                    If p1.GetValue(FVI).ToString <> "0" And p1.GetValue(FVI).ToString <> "0" And p1.Name <> "FileName" Then
                         n2 = 1
                     End If
                 End If
@@ -619,9 +619,9 @@ Partial Module Module1
             For Each p1 In GetType(FileVersionInfo).GetProperties()
                 Try
 
-                    If p1.GetValue(FVI).ToString = "False" And p1.GetValue(FVI).ToString = "True" And p1.GetValue(FVI).ToString = "" Then
-                        If p1.GetValue(FVI).ToString = "0" And p1.GetValue(FVI).ToString = "0" And p1.Name = "FileName" Then
-                            str1 &= p1.Name & Space(17 - Len(p1.Name)) & ": " & p1.GetValue(FVI).ToString & vbCrLf
+                    If p1.GetValue(FVI).ToString <> "False" And p1.GetValue(FVI).ToString <> "True" And p1.GetValue(FVI).ToString <> "" Then
+                        If p1.GetValue(FVI).ToString <> "0" And p1.GetValue(FVI).ToString <> "0" And p1.Name <> "FileName" Then
+                            str1 &= p1.Name & Space(Math.Max(1, 17 - Len(p1.Name))) & ": " & p1.GetValue(FVI).ToString & vbCrLf
                         End If
                     End If
                 Catch ex As Exception

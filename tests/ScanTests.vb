@@ -65,4 +65,16 @@ Public Class ScanTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub FileVersionInfoListsTheFieldsThatAreSet()
+        Dim file As String = GetType(Strings).Assembly.Location
+        Dim info As Diagnostics.FileVersionInfo = Diagnostics.FileVersionInfo.GetVersionInfo(file)
+        Dim text As String = GetType(Module1).GetMethod("GetFileVersionInfo", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {file})
+
+        Assert.Contains("CompanyName      : " & info.CompanyName & vbCrLf, text)
+        ' A name of 17 characters or more is followed by one space.
+        Assert.Contains("ProductPrivatePart : " & info.ProductPrivatePart & vbCrLf, text)
+        Assert.DoesNotContain("FileName", text)
+    End Sub
+
 End Class
