@@ -678,6 +678,11 @@ Partial Module Module1
 
                     End If
                 Next k
+                ' A run that reaches the end of the file ends the scan.
+                If line <> "" Then
+                    If Trim(line.Length) > 3 Then allText &= line & vbCrLf
+                    Exit For
+                End If
             End If
         Next i
 

@@ -40,6 +40,7 @@ Public Class ScanTests
                 Ascii("line one" & vbCrLf & "line two" & Chr(0)), Utf16("UTF-16 words" & Chr(0))}
             data.AddRange(piece.Concat(New Byte(3) {}))
         Next
+        data.AddRange(Utf16("last words"))
         Dim text As String = ReportTests.Report(data.ToArray())
 
         ' The table ends at Chr(255); CR and LF are dropped.
@@ -51,7 +52,9 @@ Public Class ScanTests
         Assert.Contains("STRINGS" & vbCrLf & "<<NMSG>>" & vbCrLf & "R6000  - stack overflow  " & vbCrLf & "R6008  - not enough space" & vbCrLf &
             "C:\WINDOWS\WIN.INI" & vbCrLf & "line one  line two" & vbCrLf & vbCrLf, text)
         Assert.Contains("TEXT" & vbCrLf & "<<NMSG>>" & vbCrLf, text)
-        Assert.Contains("UNICODE" & vbCrLf & "{0002DF01-0000-0000-C000-000000000046}" & vbCrLf & "system\win.ini" & vbCrLf & "UTF-16 words" & vbCrLf, text)
+        ' The run that ends the file is listed too.
+        Assert.Contains("UNICODE" & vbCrLf & "{0002DF01-0000-0000-C000-000000000046}" & vbCrLf & "system\win.ini" & vbCrLf & "UTF-16 words" & vbCrLf &
+            "last words" & vbCrLf & vbCrLf, text)
     End Sub
 
     <Fact>
