@@ -23,6 +23,7 @@ Partial Module Module1
         output = Proc.StandardOutput.ReadToEnd
 
         Proc.WaitForExit()
+        Proc.Close()
 
         ' The raw disassembly is written to interrupts.txt in the startup folder, replacing it on
         ' each call.
@@ -123,7 +124,7 @@ Partial Module Module1
                                         Exit For
                                     End If
                                 Next f
-                                If found = 0 Then Debugger.Break()
+                                If found = 0 And Debugger.IsAttached Then Debugger.Break()
                             End If
 
                         End If

@@ -474,6 +474,8 @@ Module Module1
         ' ReadToEnd blocks until the child closes its output, so this call waits for the process
         ' to finish writing.
         Dim s As String = proc1.StandardOutput.ReadToEnd()
+        proc1.WaitForExit()
+        proc1.Close()
         Return s
     End Function
 End Module
