@@ -239,7 +239,7 @@ Partial Module Module1
                 line = ""
                 ' The backward scan includes the matched "C" and the forward scan starts at the
                 ' next byte, so together they cover the whole printable run.
-                For i = pos - 1 To 1 Step -1
+                For i = pos - 1 To 0 Step -1
                     If (input(i) > 31 And input(i) < 127) Or input(i) = 9 Or input(i) = 10 Or input(i) = 13 Then
                         line = Chr(input(i)) & line
                     Else
@@ -295,7 +295,7 @@ Partial Module Module1
                 ' lies 37 characters after the opening one.
                 If pos070 - pos = 37 Then
 
-                    For i = pos - 1 To 1 Step -1
+                    For i = pos - 1 To 0 Step -1
                         If (input(i) > 31 And input(i) < 127) Or input(i) = 9 Or input(i) = 10 Or input(i) = 13 Then
                             line = Chr(input(i)) & line
                         Else
@@ -364,7 +364,7 @@ Partial Module Module1
                 ReDim Preserve stopCLSIDone(numCLSIDone)
                 line = ""
                 ' These scans step two bytes and read only the low byte of each character.
-                For i = pos - 3 To 1 Step -2
+                For i = pos - 3 To 0 Step -2
                     If (input(i) > 31 And input(i) < 127) Or input(i) = 9 Or input(i) = 10 Or input(i) = 13 Then
                         line = Chr(input(i)) & line
                     Else
@@ -418,7 +418,7 @@ Partial Module Module1
                 ' to brace.
                 If pos070 - pos = 74 Then
 
-                    For i = pos - 3 To 1 Step -2
+                    For i = pos - 3 To 0 Step -2
                         If (input(i) > 31 And input(i) < 127) Or input(i) = 9 Or input(i) = 10 Or input(i) = 13 Then
                             line = Chr(input(i)) & line
                         Else
@@ -649,7 +649,7 @@ Partial Module Module1
 
                             startPos = InStr(1, line, "{")
                             endPos = InStr(1, line, "}")
-                            If endPos - startPos = 37 Then
+                            If startPos > 0 And endPos > 0 Then
                                 Dim loopp As Integer = 1
                                 Do
                                     startPos = InStr(loopp, line, "{")

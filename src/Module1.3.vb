@@ -46,7 +46,7 @@ Partial Module Module1
                 s1 = ""
                 ' Byte p1 - 1 is the first keyword byte. This backward walk prepends that byte and
                 ' all printable bytes before it, stopping at the first byte outside the set.
-                For i = p1 - 1 To 1 Step -1
+                For i = p1 - 1 To 0 Step -1
                     ' A run is bytes 32 to 126 plus tab, LF and CR; for these values Chr returns
                     ' the same ASCII character.
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
@@ -118,7 +118,7 @@ Partial Module Module1
                 ' bytes between them are never tested. A run therefore ends at the first byte of
                 ' that parity outside the printable set. Here p1 - 3 is the byte two before the
                 ' first match byte.
-                For i = p1 - 3 To 1 Step -2
+                For i = p1 - 3 To 0 Step -2
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -173,7 +173,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 1 To 1 Step -1
+                For i = p1 - 1 To 0 Step -1
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -221,7 +221,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 3 To 1 Step -2
+                For i = p1 - 3 To 0 Step -2
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -270,7 +270,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 1 To 1 Step -1
+                For i = p1 - 1 To 0 Step -1
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -318,7 +318,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 3 To 1 Step -2
+                For i = p1 - 3 To 0 Step -2
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -367,7 +367,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 1 To 1 Step -1
+                For i = p1 - 1 To 0 Step -1
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -415,7 +415,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 3 To 1 Step -2
+                For i = p1 - 3 To 0 Step -2
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -462,7 +462,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 1 To 1 Step -1
+                For i = p1 - 1 To 0 Step -1
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -510,7 +510,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 3 To 1 Step -2
+                For i = p1 - 3 To 0 Step -2
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -557,7 +557,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 1 To 1 Step -1
+                For i = p1 - 1 To 0 Step -1
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -605,7 +605,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 3 To 1 Step -2
+                For i = p1 - 3 To 0 Step -2
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -653,7 +653,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 1 To 1 Step -1
+                For i = p1 - 1 To 0 Step -1
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else
@@ -701,7 +701,7 @@ Partial Module Module1
                 j_ += 1
                 ReDim Preserve start(j_), finish(j_)
                 s1 = ""
-                For i = p1 - 3 To 1 Step -2
+                For i = p1 - 3 To 0 Step -2
                     If (filearr(i) > 31 And filearr(i) < 127) Or filearr(i) = 9 Or filearr(i) = 10 Or filearr(i) = 13 Then
                         s1 = Chr(filearr(i)) & s1
                     Else

@@ -90,7 +90,7 @@ Partial Module Module1
 
     ''' <summary>
     ''' Single-byte variant of GetFileVersion. Keys are plain ASCII, and with no Try a missing
-    ''' language code or a read past the array end reaches the caller.
+    ''' language code reaches the caller.
     ''' </summary>
     Private Function GetFileVersionA() As String
         Dim FileBytes() As Byte = My.Computer.FileSystem.ReadAllBytes(fileName)
@@ -188,13 +188,13 @@ Partial Module Module1
     ''' Reads characters from byte1 starting at index pos1. With pos2 = 0 it keeps non-zero bytes
     ''' until pos3 characters are collected. With pos2 = 1 single zero bytes are skipped, which
     ''' turns UTF-16LE ASCII text into plain text, and reading stops at a zero followed by two more
-    ''' zeros.
+    ''' zeros or by the end of the bytes.
     ''' </summary>
     Private Function GetString(ByVal byte1 As Byte(), ByVal pos1 As Integer, ByVal pos2 As Integer, ByVal pos3 As Integer) As String
         Dim Result As String = ""
         Dim val As Byte
 
-        For n = pos1 To byte1.Length
+        For n = pos1 To byte1.Length - 1
             val = byte1(n)
             If val > 0 Then
                 Result &= Chr(val)
@@ -202,7 +202,7 @@ Partial Module Module1
                     If Result.Length = pos3 Then Exit For
                 End If
             Else
-                If pos2 = 1 And byte1(n + 1) = 0 And byte1(n + 2) = 0 Then Exit For
+                If pos2 = 1 AndAlso (n + 2 >= byte1.Length OrElse (byte1(n + 1) = 0 And byte1(n + 2) = 0)) Then Exit For
             End If
         Next
 
@@ -217,14 +217,14 @@ Partial Module Module1
         Dim Result As String = ""
         Dim val As Byte
 
-        For n = pos1 To byte1.Length
+        For n = pos1 To byte1.Length - 1
             If byte1(n) > 0 Then
                 pos1 = n
                 Exit For
             End If
         Next
 
-        For n = pos1 To byte1.Length
+        For n = pos1 To byte1.Length - 1
             val = byte1(n)
             If val > 0 Then
                 Result &= Chr(val)
@@ -232,7 +232,7 @@ Partial Module Module1
                     If Result.Length = pos3 Then Exit For
                 End If
             Else
-                If pos2 = 1 And (byte1(n + 1) = 0 Or byte1(n + 2) = 0) Then Exit For
+                If pos2 = 1 AndAlso (n + 2 >= byte1.Length OrElse byte1(n + 1) = 0 OrElse byte1(n + 2) = 0) Then Exit For
             End If
         Next
 
