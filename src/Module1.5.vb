@@ -76,8 +76,8 @@ Module Module1
         Dim Countpic As Integer = 0
         For i1 = 0 To dat1.GetUpperBound(0) - 14
             ' A candidate block starts with the little-endian 32-bit value 40. The scan moves one
-            ' byte at a time, so bytes inside an already saved block are tested again. The tests
-            ' read up to 14 bytes past i1, so the scan stops 14 bytes before the last one.
+            ' byte at a time, so bytes inside an already saved block are tested again. The checks
+            ' below read up to 14 bytes past i1, so the scan stops 14 bytes before the last one.
             If dat1(i1) = &H28 And dat1(i1 + 1) = 0 And dat1(i1 + 2) = 0 And dat1(i1 + 3) = 0 Then
                 ' VB And/Or do not short-circuit, so every indexed byte on this line is read
                 ' whenever it runs. A width byte of 16 can only match here and a width byte of 32
