@@ -1,4 +1,12 @@
-Partial Module Module2
+Module Module2
+    Public fi As IO.FileInfo
+    Public fileName As String
+    ''' <summary>
+    ''' The array is 2 by 101 (indices 0..1 by 0..100).
+    ''' </summary>
+    Public Inter(1, 100) As String
+    Public numInter As Integer
+    Public isCancel As Boolean
 
     ''' <summary>
     ''' Fills Inter and numInter from the INT 21h table file: one function a line, the AH value

@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 Imports System.IO
-Module Module1
+Partial Module Module1
 
     Private Structure Entry
         Dim flags As Byte
@@ -478,15 +478,4 @@ Module Module1
         proc1.Close()
         Return s
     End Function
-End Module
-
-Module Module2
-    Public fi As IO.FileInfo
-    Public fileName As String
-    ''' <summary>
-    ''' The array is 2 by 101 (indices 0..1 by 0..100).
-    ''' </summary>
-    Public Inter(1, 100) As String
-    Public numInter As Integer
-    Public isCancel As Boolean
 End Module
