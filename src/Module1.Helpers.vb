@@ -438,17 +438,10 @@ Partial Module Module1
                     Do
                         Dim de2 As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY = ff2(ii2)
 
-                        Dim str29 As String = de2.ID.ToString
-
                         Dim ff3 As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY() = de2.ResourceDirectory.DirectoryEntries
                         Dim ii3 As Integer = 0
 
                         Do
-                            str29 = ff3(ii3).ID.ToString
-
-                            Dim size As UInt32 = ff3(ii3).ResourceDataEntry.Offset
-                            size = ff3(ii3).ResourceDataEntry.Size1
-
                             ' n2 is a flat index over all leaves of all types, so these arrays
                             ' grow by one per leaf.
                             ReDim Preserve PEResource(n2)
@@ -598,8 +591,6 @@ Partial Module Module1
 
         Dim FVI As FileVersionInfo = FileVersionInfo.GetVersionInfo(filename)
 
-        Call GetType(FileVersionInfo).GetProperties()
-
         Dim n2 As Integer = 1
 
         For Each p1 In GetType(FileVersionInfo).GetProperties()
@@ -652,7 +643,6 @@ Partial Module Module1
 
             ' The end of the text ends the scan too, where there is no Chr(255).
             Do While n1 <= Len(fileString)
-                AscW(Mid(fileString, n1, 1))
                 ' When the second character is zero, the first two are skipped before the text is
                 ' read.
                 If Mid(fileString, n1 + 1, 1) = Chr(0) Then n1 = n1 + 2

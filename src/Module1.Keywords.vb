@@ -1,5 +1,4 @@
 Imports System.Text
-Imports pe_parser.pe_structure
 
 Partial Module Module1
 
@@ -24,7 +23,6 @@ Partial Module Module1
         Dim p2 As Integer
         Dim s1 As String = ""
         Dim result As String = ""
-        Dim l As Integer
 
         Dim start(), finish() As Integer   'индексы начала и конца
         start = Nothing

@@ -148,7 +148,6 @@ Partial Module Module1
         Dim FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(fileName)
         Dim pi As System.Reflection.PropertyInfo() = FileVersionInfo.GetType().GetProperties()
 
-        Dim txt As String = pi(0).Name
         Dim propertyName As String
         Dim value As String
         Dim entry As String
@@ -687,7 +686,6 @@ Partial Module Module1
             End If
         Next i
 
-        Dim arrText = allText
         Dim txt As String
 
         If Not (CLSIDnames Is Nothing) Then
@@ -702,7 +700,7 @@ Partial Module Module1
             End If
         End If
 
-        Return arrText
+        Return allText
 
     End Function
 

@@ -354,8 +354,7 @@ Partial Module Module1
         isResources = False
         ' Parse runs only after every table is filled, so any lookup it makes sees complete
         ' tables.
-        Dim v = Parse()
-        Return v
+        Return Parse()
     End Function
 
 End Module

@@ -98,14 +98,11 @@ Namespace PeNet.Structures
     End Class
 
     Public Class IMAGE_RESOURCE_DATA_ENTRY
-        ''' <summary>The file offset of this entry.</summary>
-        Public ReadOnly Property Offset As UInteger
         ''' <summary>The RVA of the resource's data.</summary>
         Public ReadOnly Property OffsetToData As UInteger
         Public ReadOnly Property Size1 As UInteger
 
         Friend Sub New(b() As Byte, offset As Long)
-            Me.Offset = CUInt(offset)
             OffsetToData = BitConverter.ToUInt32(b, offset)
             Size1 = BitConverter.ToUInt32(b, offset + 4)
         End Sub
