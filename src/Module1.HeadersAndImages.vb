@@ -11,7 +11,7 @@ Partial Module Module1
     ''' <summary>
     ''' These are five Int32 fields in declaration order, 20 bytes in all.
     ''' </summary>
-    Public Structure Header1
+    Public Structure IMAGE_IMPORT_DESCRIPTOR
         Public ImportLookupTableRVA As Int32
         Public TimeDateStamp As Int32
         Public ForwarderChain As Int32
@@ -22,12 +22,12 @@ Partial Module Module1
     ''' <summary>
     ''' These are eleven fields in declaration order totalling 40 bytes: 4 + 4 + 2 + 2 + 7 × 4.
     ''' </summary>
-    Public Structure Header2
+    Public Structure IMAGE_EXPORT_DIRECTORY
         Public Characteristics As Int32 '0x00000000 (usually 0x00000000) 
         Public TimeDateStamp As Int32
         Public MajorVersion As Int16
         Public MinorVersion As Int16
-        Public NAMEBase As Int32
+        Public Name As Int32
         Public OrdinalBase As Int32
         Public NumberOfFunctions As Int32
         Public NumberOfNames As Int32

@@ -55,7 +55,7 @@ Partial Module Module1
     Private MinorLinkerVersion As Byte
     Private SizeOfCode As Integer
     Private SizeOfInitializedData As Integer
-    Private SizeOfUnnitializedData As Integer
+    Private SizeOfUninitializedData As Integer
     Private AddressOfEntryPoint As Integer
     Private BaseOfCode As Integer
     ''' <summary>
@@ -76,7 +76,7 @@ Partial Module Module1
     Private MajorSubsystemVersion As Short
     Private MinorSubsystemVersion As Short
     Private Win32VersionValue As Integer
-    Private SizeOfimage As Integer
+    Private SizeOfImage As Integer
     Private SizeOfHeaders As Integer
     Private Checksum As Integer
     Private Subsystem2 As Short
@@ -175,7 +175,7 @@ Partial Module Module1
     Private dataLength As Integer
     Private isImport As Boolean
     Private compiler2 As String
-    Private dll As Header1
+    Private dll As IMAGE_IMPORT_DESCRIPTOR
 
     ''' <summary>
     ''' Refills every lookup table, then parses and returns the text Parse produces. The tables are

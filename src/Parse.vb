@@ -88,7 +88,7 @@ Partial Module Module1
         MinorLinkerVersion = f1.ReadByte()
         SizeOfCode = f1.ReadInt32()
         SizeOfInitializedData = f1.ReadInt32()
-        SizeOfUnnitializedData = f1.ReadInt32()
+        SizeOfUninitializedData = f1.ReadInt32()
         AddressOfEntryPoint = f1.ReadInt32()
         BaseOfCode = f1.ReadInt32()
         ' PE32+ has no BaseOfData, and its ImageBase and stack and heap sizes are 8 bytes.
@@ -103,7 +103,7 @@ Partial Module Module1
         MajorSubsystemVersion = f1.ReadInt16()
         MinorSubsystemVersion = f1.ReadInt16()
         Win32VersionValue = f1.ReadInt32()
-        SizeOfimage = f1.ReadInt32()
+        SizeOfImage = f1.ReadInt32()
         SizeOfHeaders = f1.ReadInt32()
         Checksum = f1.ReadInt32()
         Subsystem2 = f1.ReadInt16()
@@ -122,7 +122,7 @@ Partial Module Module1
         report &= Part("OPTIONAL HEADER", Field("Magic", magicName) &
             Field("MajorLinkerVersion", MajorLinkerVersion) & Field("MinorLinkerVersion", MinorLinkerVersion) &
             Field("SizeOfCode", Hex(SizeOfCode)) & Field("SizeOfInitializedData", Hex(SizeOfInitializedData)) &
-            Field("SizeOfUninitializedData", Hex(SizeOfUnnitializedData)) &
+            Field("SizeOfUninitializedData", Hex(SizeOfUninitializedData)) &
             Field("AddressOfEntryPoint", Hex(AddressOfEntryPoint)) & Field("BaseOfCode", Hex(BaseOfCode)) &
             If(plus, "", Field("BaseOfData", Hex(BaseOfData))) & Field("ImageBase", Hex(ImageBase)) &
             Field("SectionAlignment", Hex(SectionAlignment)) & Field("FileAlignment", Hex(FileAlignment)) &
@@ -130,7 +130,7 @@ Partial Module Module1
             Field("MinorOperatingSystemVersion", MinorOperatingSystemVersion) &
             Field("MajorImageVersion", MajorImageVersion) & Field("MinorImageVersion", MinorImageVersion) &
             Field("MajorSubsystemVersion", MajorSubsystemVersion) & Field("MinorSubsystemVersion", MinorSubsystemVersion) &
-            Field("Win32VersionValue", Win32VersionValue) & Field("SizeOfImage", Hex(SizeOfimage)) &
+            Field("Win32VersionValue", Win32VersionValue) & Field("SizeOfImage", Hex(SizeOfImage)) &
             Field("SizeOfHeaders", Hex(SizeOfHeaders)) & Field("CheckSum", Hex(Checksum)) &
             Field("Subsystem", subsystemName) &
             Field("DllCharacteristics", Hex(Uint(DLLCharacteristics))) & FlagNames(Uint(DLLCharacteristics), DllCharacteristics_flags) &
@@ -251,13 +251,13 @@ Partial Module Module1
 
     ''' <summary>The export directory at the file offset given, then each named export.</summary>
     Private Function ReadExports(f1 As BinaryReader, offset As Integer) As String
-        Dim directory As Header2
+        Dim directory As IMAGE_EXPORT_DIRECTORY
         f1.BaseStream.Position = offset
         directory.Characteristics = f1.ReadInt32()
         directory.TimeDateStamp = f1.ReadInt32()
         directory.MajorVersion = f1.ReadInt16()
         directory.MinorVersion = f1.ReadInt16()
-        directory.NAMEBase = f1.ReadInt32()
+        directory.Name = f1.ReadInt32()
         directory.OrdinalBase = f1.ReadInt32()
         directory.NumberOfFunctions = f1.ReadInt32()
         directory.NumberOfNames = f1.ReadInt32()
@@ -265,7 +265,7 @@ Partial Module Module1
         directory.AddressOfNames = f1.ReadInt32()
         directory.AddressOfNameOrdinals = f1.ReadInt32()
 
-        f1.BaseStream.Position = Get_Fileoffset(directory.NAMEBase, Sections)
+        f1.BaseStream.Position = Get_Fileoffset(directory.Name, Sections)
         Dim exports As String = Field("Name", ReadString(f1)) &
             Field("TimeDateStamp", Hex(directory.TimeDateStamp) & "  " & UnixTimeStampToDateTime(directory.TimeDateStamp And &HFFFFFFFFL)) &
             Field("OrdinalBase", directory.OrdinalBase) & Field("NumberOfFunctions", directory.NumberOfFunctions) &
