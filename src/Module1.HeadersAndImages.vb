@@ -396,8 +396,7 @@ Partial Module Module1
         Next
     End Sub
 
-    ' TrimNull
-    Function TrimNull1(ByVal StrIn As String) As String
+    Function TrimNull(ByVal StrIn As String) As String
         Dim pos As Long
         Dim sRtn As String = ""
         ' InStr is 1-based. A result of 0 means there is no null character, and 1 means the string
@@ -413,7 +412,7 @@ Partial Module Module1
             Case 0
                 sRtn = Trim(StrIn) 'Ensure even null strings don't cause errors!
         End Select
-        TrimNull1 = sRtn
+        TrimNull = sRtn
     End Function
     Private Sub GetDOSHeader(ByVal f1 As BinaryReader)
         '    //Read Dos Header
@@ -463,7 +462,7 @@ Partial Module Module1
     ''' Runs demangle.exe from the startup folder and returns everything it prints. file1 is passed
     ''' as the raw argument string. Start throws if the program cannot be launched.
     ''' </summary>
-    Private Function getFile2(ByVal file1 As String) As String
+    Private Function GetDemangledNames(ByVal file1 As String) As String
         Dim proc1 As New Process
         proc1.StartInfo.FileName = Application.StartupPath & "\demangle.exe"
         proc1.StartInfo.Arguments = file1

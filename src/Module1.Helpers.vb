@@ -364,7 +364,7 @@ Partial Module Module1
     ''' 2 ^ 31 is a Double, so the And is done in Long; the result is 1 exactly when Value is
     ''' negative (bit 31 set), else 0.
     ''' </summary>
-    Public Function Ulon1(Value As Integer) As Single
+    Public Function TopBit(Value As Integer) As Single
         Dim Result As Single = 0
         If Value And 2 ^ 31 Then
             Result = 1
@@ -486,7 +486,7 @@ Partial Module Module1
     ''' containing both "MFC42.DLL" and "Delphi" reports Delphi. ASCII decoding turns bytes above
     ''' 127 into "?", and the search is case-sensitive.
     ''' </summary>
-    Public Function GetCompiler2(fil1 As String) As String
+    Public Function GetCompiler(fil1 As String) As String
         Dim FileBytes() As Byte = File.ReadAllBytes(fil1)
         Dim fileString As String = System.Text.Encoding.ASCII.GetString(FileBytes)
         Dim result As String = ""

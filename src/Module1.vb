@@ -174,7 +174,7 @@ Partial Module Module1
     Private dataLoc As Integer
     Private dataLength As Integer
     Private isImport As Boolean
-    Private compiler2 As String
+    Private compiler As String
     Private dll As IMAGE_IMPORT_DESCRIPTOR
 
     ''' <summary>

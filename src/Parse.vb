@@ -24,10 +24,10 @@ Partial Module Module1
             MD5text = MD5(fileName)
             SHA1text = SHA1(fileName)
             SHA256text = SHA256(fileName)
-            compiler2 = GetCompiler2(fileName)
+            compiler = GetCompiler(fileName)
             report = Part("FILE", Field("File name", fileName) & Field("Size", bytes.Length) &
                 Field("Signature", Signature) & Field("MD5", MD5text) & Field("SHA1", SHA1text) &
-                Field("SHA256", SHA256text) & Field("Compiler", compiler2))
+                Field("SHA256", SHA256text) & Field("Compiler", compiler))
 
             If isMZ Then
                 report &= Part("DOS HEADER", Field("e_magic", E_magic) & Field("e_cblp", E_cblp) &
@@ -162,7 +162,7 @@ Partial Module Module1
                 Sections(row, i) = f1.ReadInt32()
             Next
             Dim name() As Byte = BitConverter.GetBytes(Sections(0, i)).Concat(BitConverter.GetBytes(Sections(1, i))).ToArray()
-            sectionList &= Field("Name", TrimNull1(Text.Encoding.ASCII.GetString(name))) &
+            sectionList &= Field("Name", TrimNull(Text.Encoding.ASCII.GetString(name))) &
                 Field("VirtualSize", Hex(Sections(2, i))) & Field("VirtualAddress", Hex(Sections(3, i))) &
                 Field("SizeOfRawData", Hex(Sections(4, i))) & Field("PointerToRawData", Hex(Sections(5, i))) &
                 Field("PointerToRelocations", Hex(Sections(6, i))) & Field("PointerToLinenumbers", Hex(Sections(7, i))) &
@@ -179,7 +179,7 @@ Partial Module Module1
             report &= Part("IMPORTS", ReadImports(f1))
         End If
         If directoryRva(1) <> 0 Then report &= Part("EXPORTS", ReadExports(f1, Get_Fileoffset(directoryRva(1), Sections)))
-        report &= Part("DEMANGLED NAMES", getFile2(Chr(34) & fileName & Chr(34)))
+        report &= Part("DEMANGLED NAMES", GetDemangledNames(Chr(34) & fileName & Chr(34)))
 
         _peFile = New PeNet.PeFile(fileName)
         Dim resources As String = SetResources(_peFile)
@@ -410,7 +410,7 @@ Partial Module Module1
     ''' <summary>
     ''' The names of the flags set in value, one a line under the value. The ALIGN entries are
     ''' values of the field under mask F00000, matched on that field alone; MEM WRITE is bit 31,
-    ''' seen through Ulon1.
+    ''' seen through TopBit.
     ''' </summary>
     Private Function FlagNames(value As Integer, table As Dictionary(Of String, String)) As String
         Dim names As String = ""
@@ -420,7 +420,7 @@ Partial Module Module1
             If (bits And &HF00000) <> 0 Then
                 isSet = (value And &HF00000) = bits
             ElseIf bits = &H80000000 Then
-                isSet = Ulon1(value) = 1
+                isSet = TopBit(value) = 1
             Else
                 isSet = (value And bits) <> 0
             End If

@@ -1,6 +1,6 @@
-' Stand-in for demangle.exe, which getFile2 runs. Given a file, it finds the MSVC-decorated names
-' in it (printable runs that start with "?", as export and import tables hold them) and prints each
-' beside its undecorated form, which llvm-undname (Debian's llvm package) gives.
+' Stand-in for demangle.exe, which GetDemangledNames runs. Given a file, it finds the MSVC-decorated
+' names in it (printable runs that start with "?", as export and import tables hold them) and prints
+' each beside its undecorated form, which llvm-undname (Debian's llvm package) gives.
 Module Demangle
 
     Function Main(args As String()) As Integer
