@@ -63,16 +63,16 @@ Partial Module Module1
         Dim output() As Byte
         dat1 = IO.File.ReadAllBytes(fil1)
         Dim i1 As Integer
-        Dim typ16_4 As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &H10, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ16_16 As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &HC, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ16_256 As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &H8, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ16_256A As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HE8, &H2, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ16_monoB As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &H30, &H1, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ32_4 As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H68, &H4, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ32_16 As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H68, &H3, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ32_256 As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H68, &H5, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ32_mono As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H28, &H1, &H0, &H0, &H16, &H0, &H0, &H0}
-        Dim typ32_ As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &HB0, &H0, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader32_32bit As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &H10, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader32_24bit As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &HC, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader32_8bit As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &H8, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader32_4bit As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HE8, &H2, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader32_1bit As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &H30, &H1, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader16_32bit As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H68, &H4, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader16_24bit As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H68, &H3, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader16_8bit As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H68, &H5, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader16_4bit As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &H28, &H1, &H0, &H0, &H16, &H0, &H0, &H0}
+        Dim iconHeader16_1bit As Byte() = {0, 0, 1, 0, 1, 0, &H10, &H10, &H0, &H0, &H0, &H0, &H0, &H0, &HB0, &H0, &H0, &H0, &H16, &H0, &H0, &H0}
         Dim Countpic As Integer = 0
         For i1 = 0 To dat1.GetUpperBound(0) - 14
             ' A candidate block starts with the little-endian 32-bit value 40. The scan moves one
@@ -91,7 +91,7 @@ Partial Module Module1
                         ' Prepending the 22-byte prefix shifts every byte of the copied block by
                         ' 22, so block offset k lands at output(22 + k). Offsets 4 and 8 therefore
                         ' read back as output(26) and output(30) below.
-                        output = typ32_mono.Concat(output).ToArray
+                        output = iconHeader16_4bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         ' The height is forced to exactly twice the width, as the icon format
@@ -123,7 +123,7 @@ Partial Module Module1
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
-                        output = typ32_.Concat(output).ToArray
+                        output = iconHeader16_1bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         If Not (bith = bitw * 2) Then
@@ -142,7 +142,7 @@ Partial Module Module1
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
-                        output = typ32_256.Concat(output).ToArray
+                        output = iconHeader16_8bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         If Not (bith = bitw * 2) Then
@@ -167,7 +167,7 @@ Partial Module Module1
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
-                        output = typ32_16.Concat(output).ToArray
+                        output = iconHeader16_24bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         If Not (bith = bitw * 2) Then
@@ -192,7 +192,7 @@ Partial Module Module1
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
-                        output = typ32_4.Concat(output).ToArray
+                        output = iconHeader16_32bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         If Not (bith = bitw * 2) Then
@@ -224,7 +224,7 @@ Partial Module Module1
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
-                        output = typ16_256A.Concat(output).ToArray
+                        output = iconHeader32_4bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         If Not (bith = bitw * 2) Then
@@ -263,7 +263,7 @@ Partial Module Module1
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, length)
 
-                        output = typ16_monoB.Concat(output).ToArray
+                        output = iconHeader32_1bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         If Not (bith = bitw * 2) Then
@@ -282,7 +282,7 @@ Partial Module Module1
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
-                        output = typ16_256.Concat(output).ToArray
+                        output = iconHeader32_8bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         If Not (bith = bitw * 2) Then
@@ -307,7 +307,7 @@ Partial Module Module1
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
-                        output = typ16_16.Concat(output).ToArray
+                        output = iconHeader32_24bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         If Not (bith = bitw * 2) Then
@@ -326,7 +326,7 @@ Partial Module Module1
                         ReDim output(length - 1)
                         Array.Copy(dat1, i1, output, 0, Math.Min(length, dat1.Length - i1))
 
-                        output = typ16_4.Concat(output).ToArray
+                        output = iconHeader32_32bit.Concat(output).ToArray
                         Dim bitw As Integer = output(26) + 256 * output(27)
                         Dim bith As Integer = output(30) + 256 * output(31)
                         If Not (bith = bitw * 2) Then
