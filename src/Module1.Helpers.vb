@@ -185,24 +185,24 @@ Partial Module Module1
     End Function
 
     ''' <summary>
-    ''' Reads characters from byte1 starting at index pos1. With pos2 = 0 it keeps non-zero bytes
-    ''' until pos3 characters are collected. With pos2 = 1 single zero bytes are skipped, which
+    ''' Reads characters from bytes, from index start on. With mode = 0 it keeps non-zero bytes
+    ''' until length characters are collected. With mode = 1 single zero bytes are skipped, which
     ''' turns UTF-16LE ASCII text into plain text, and reading stops at a zero followed by two more
     ''' zeros or by the end of the bytes.
     ''' </summary>
-    Private Function GetString(ByVal byte1 As Byte(), ByVal pos1 As Integer, ByVal pos2 As Integer, ByVal pos3 As Integer) As String
+    Private Function GetString(ByVal bytes As Byte(), ByVal start As Integer, ByVal mode As Integer, ByVal length As Integer) As String
         Dim Result As String = ""
         Dim val As Byte
 
-        For n = pos1 To byte1.Length - 1
-            val = byte1(n)
+        For n = start To bytes.Length - 1
+            val = bytes(n)
             If val > 0 Then
                 Result &= Chr(val)
-                If pos2 = 0 Then
-                    If Result.Length = pos3 Then Exit For
+                If mode = 0 Then
+                    If Result.Length = length Then Exit For
                 End If
             Else
-                If pos2 = 1 AndAlso (n + 2 >= byte1.Length OrElse (byte1(n + 1) = 0 And byte1(n + 2) = 0)) Then Exit For
+                If mode = 1 AndAlso (n + 2 >= bytes.Length OrElse (bytes(n + 1) = 0 And bytes(n + 2) = 0)) Then Exit For
             End If
         Next
 
@@ -210,29 +210,29 @@ Partial Module Module1
     End Function
 
     ''' <summary>
-    ''' Like GetString, but leading zero bytes are skipped first, and with pos2 = 1 a zero byte ends
+    ''' Like GetString, but leading zero bytes are skipped first, and with mode = 1 a zero byte ends
     ''' the value unless both following bytes are non-zero.
     ''' </summary>
-    Private Function GetString2(ByVal byte1 As Byte(), ByVal pos1 As Integer, ByVal pos2 As Integer, ByVal pos3 As Integer) As String
+    Private Function GetString2(ByVal bytes As Byte(), ByVal start As Integer, ByVal mode As Integer, ByVal length As Integer) As String
         Dim Result As String = ""
         Dim val As Byte
 
-        For n = pos1 To byte1.Length - 1
-            If byte1(n) > 0 Then
-                pos1 = n
+        For n = start To bytes.Length - 1
+            If bytes(n) > 0 Then
+                start = n
                 Exit For
             End If
         Next
 
-        For n = pos1 To byte1.Length - 1
-            val = byte1(n)
+        For n = start To bytes.Length - 1
+            val = bytes(n)
             If val > 0 Then
                 Result &= Chr(val)
-                If pos2 = 0 Then
-                    If Result.Length = pos3 Then Exit For
+                If mode = 0 Then
+                    If Result.Length = length Then Exit For
                 End If
             Else
-                If pos2 = 1 AndAlso (n + 2 >= byte1.Length OrElse byte1(n + 1) = 0 OrElse byte1(n + 2) = 0) Then Exit For
+                If mode = 1 AndAlso (n + 2 >= bytes.Length OrElse bytes(n + 1) = 0 OrElse bytes(n + 2) = 0) Then Exit For
             End If
         Next
 
