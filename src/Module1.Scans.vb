@@ -218,9 +218,9 @@ Partial Module Module1
         Dim line As String = ""
         Dim clsids As String = ""
         Dim section As String
-        Dim pos070 As Integer
-        Dim pos070upper As Integer
-        Dim end070pos As Integer
+        Dim closeBrace As Integer
+        Dim guidStart As Integer
+        Dim guidStop As Integer
 
         Dim startCLSIDone() As Integer
         Dim stopCLSIDone() As Integer
@@ -288,17 +288,17 @@ Partial Module Module1
             pos = InStr(nextPos, allText, "{")
 
             If pos > 0 Then
-                pos070 = InStr(pos, allText, "}")
-                line = "" : end070pos = 0
+                closeBrace = InStr(pos, allText, "}")
+                line = "" : guidStop = 0
                 ' A braced GUID in 8-4-4-4-12 hex form is 38 characters long, so its closing brace
                 ' lies 37 characters after the opening one.
-                If pos070 - pos = 37 Then
+                If closeBrace - pos = 37 Then
 
                     For i = pos - 1 To 0 Step -1
                         If (input(i) > 31 And input(i) < 127) Or input(i) = 9 Or input(i) = 10 Or input(i) = 13 Then
                             line = Chr(input(i)) & line
                         Else
-                            pos070upper = i + 1
+                            guidStart = i + 1
                             Exit For
                         End If
                     Next i
@@ -307,7 +307,7 @@ Partial Module Module1
                         If (input(i) > 31 And input(i) < 127) Or input(i) = 9 Or input(i) = 10 Or input(i) = 13 Then
                             line &= Chr(input(i))
                         Else
-                            end070pos = i - 1
+                            guidStop = i - 1
                             Exit For
                         End If
                     Next i
@@ -316,7 +316,7 @@ Partial Module Module1
                     For cl = 1 To numCLSIDone
                         ' A GUID whose printable run lies inside a run already listed for a CLSID
                         ' match is not listed a second time.
-                        If pos070upper >= startCLSIDone(cl) And end070pos <= stopCLSIDone(cl) Then
+                        If guidStart >= startCLSIDone(cl) And guidStop <= stopCLSIDone(cl) Then
                             inClsid = 1
                             Exit For
                         End If
@@ -328,12 +328,12 @@ Partial Module Module1
                     End If
                 End If
 
-                ' Only a GUID whose run reaches the end of the file leaves end070pos at 0 and ends
+                ' Only a GUID whose run reaches the end of the file leaves guidStop at 0 and ends
                 ' the search; a brace that opens no GUID leaves line empty.
-                If line <> "" And end070pos = Nothing Then Exit Do
+                If line <> "" And guidStop = Nothing Then Exit Do
 
                 If line <> "" Then
-                    nextPos = end070pos + 2
+                    nextPos = guidStop + 2
                 Else
                     nextPos = pos + 1
                 End If
@@ -399,9 +399,9 @@ Partial Module Module1
 
         If section <> "" Then clsids &= section
 
-        Dim pos0 As Integer = 0
-        Dim pos00 As Integer = 0
-        Dim inClsid0 As Integer
+        Dim wideGuidStart As Integer = 0
+        Dim wideGuidStop As Integer = 0
+        Dim inWideClsid As Integer
 
         nextPos = 1
         section = ""
@@ -410,18 +410,18 @@ Partial Module Module1
             pos = InStr(nextPos, allText, "{" & vbNullChar)
 
             If pos > 0 Then
-                pos070 = InStr(pos, allText, "}" & vbNullChar)
-                line = "" : pos00 = 0
+                closeBrace = InStr(pos, allText, "}" & vbNullChar)
+                line = "" : wideGuidStop = 0
 
                 ' Each character here takes two bytes, so the same GUID spans 74 bytes from brace
                 ' to brace.
-                If pos070 - pos = 74 Then
+                If closeBrace - pos = 74 Then
 
                     For i = pos - 3 To 0 Step -2
                         If (input(i) > 31 And input(i) < 127) Or input(i) = 9 Or input(i) = 10 Or input(i) = 13 Then
                             line = Chr(input(i)) & line
                         Else
-                            pos0 = i + 1
+                            wideGuidStart = i + 1
                             Exit For
                         End If
                     Next i
@@ -430,29 +430,29 @@ Partial Module Module1
                         If (input(i) > 31 And input(i) < 127) Or input(i) = 9 Or input(i) = 10 Or input(i) = 13 Then
                             line &= Chr(input(i))
                         Else
-                            pos00 = i - 1
+                            wideGuidStop = i - 1
                             Exit For
                         End If
                     Next i
 
-                    inClsid0 = 0
+                    inWideClsid = 0
                     For cl = 1 To numCLSIDone
-                        If pos0 >= startCLSIDone(cl) And pos00 <= stopCLSIDone(cl) Then
-                            inClsid0 = 1
+                        If wideGuidStart >= startCLSIDone(cl) And wideGuidStop <= stopCLSIDone(cl) Then
+                            inWideClsid = 1
                             Exit For
                         End If
                     Next cl
 
-                    If inClsid0 = 0 Then
+                    If inWideClsid = 0 Then
                         ' line holds one character per two bytes, so the rule is the ASCII pass's.
                         If line.Length > 37 Then section &= line & vbCrLf
                     End If
                 End If
 
-                If line <> "" And pos00 = Nothing Then Exit Do
+                If line <> "" And wideGuidStop = Nothing Then Exit Do
 
                 If line <> "" Then
-                    nextPos = pos00 + 2
+                    nextPos = wideGuidStop + 2
                 Else
                     nextPos = pos + 1
                 End If
@@ -478,7 +478,7 @@ Partial Module Module1
 
         Dim txt As String = ""
         Dim line As String = ""
-        Dim loopab As Integer
+        Dim badByte As Integer
         Dim start0 As Integer = -1
         Dim stop0 As Integer = -1
         Dim startSet As Integer = 0
@@ -493,22 +493,22 @@ Partial Module Module1
                     startSet = 1
                 ElseIf startSet = 1 Then
                     stop0 = i - 1
-                    loopab = 0
+                    badByte = 0
                     line = ""
-                    For loopcd = start0 To stop0
+                    For j = start0 To stop0
                         ' One byte outside 32..122, CR or LF rejects the whole run, so text
                         ' containing "{" or "}" is not listed here.
-                        If (input(loopcd) > 31 And input(loopcd) <= 122) Or input(loopcd) = 10 Or input(loopcd) = 13 Then
+                        If (input(j) > 31 And input(j) <= 122) Or input(j) = 10 Or input(j) = 13 Then
                             ' CR and LF are turned into spaces in the local byte array, so each
                             ' listed entry stays on one line.
-                            If input(loopcd) = 10 Or input(loopcd) = 13 Then input(loopcd) = 32
-                            line &= Chr(input(loopcd))
+                            If input(j) = 10 Or input(j) = 13 Then input(j) = 32
+                            line &= Chr(input(j))
                         Else
-                            loopab = 1
+                            badByte = 1
                             Exit For
                         End If
-                    Next loopcd
-                    If loopab = 0 And line <> "" Then
+                    Next j
+                    If badByte = 0 And line <> "" Then
                         If line.Length > 2 Then txt &= line & vbCrLf
                     End If
                     ' stop0 + 2 equals i + 1, the byte right after this zero.
@@ -544,9 +544,9 @@ Partial Module Module1
                     Dim endPos As Integer
                     Dim notInList As Integer
 
-                    Dim loopp As Integer = 1
+                    Dim searchFrom As Integer = 1
                     Do
-                        startPos = InStr(loopp, line, "{")
+                        startPos = InStr(searchFrom, line, "{")
                         ' InStr returns 0 when no brace is left, and an Integer compared with
                         ' Nothing is compared with 0.
                         If startPos = Nothing Then Exit Do
@@ -567,7 +567,7 @@ Partial Module Module1
                         End If
                         ' The search restarts one character after this brace, so a later brace
                         ' inside a rejected pair is still tried.
-                        loopp = startPos + 1
+                        searchFrom = startPos + 1
                     Loop
                 End If
                 line = ""
@@ -609,9 +609,9 @@ Partial Module Module1
                                 Dim endPos As Integer
                                 Dim notInList As Integer
 
-                                Dim loopp As Integer = 1
+                                Dim searchFrom As Integer = 1
                                 Do
-                                    startPos = InStr(loopp, line, "{")
+                                    startPos = InStr(searchFrom, line, "{")
                                     If startPos = Nothing Then Exit Do
                                     endPos = InStr(startPos, line, "}")
                                     If endPos - startPos = 37 Then
@@ -628,7 +628,7 @@ Partial Module Module1
                                             CLSIDnames(numCLSID) = UCase(Mid(line, startPos, 38))
                                         End If
                                     End If
-                                    loopp = startPos + 1
+                                    searchFrom = startPos + 1
                                 Loop
                             End If
                             line = ""
@@ -649,9 +649,9 @@ Partial Module Module1
                             startPos = InStr(1, line, "{")
                             endPos = InStr(1, line, "}")
                             If startPos > 0 And endPos > 0 Then
-                                Dim loopp As Integer = 1
+                                Dim searchFrom As Integer = 1
                                 Do
-                                    startPos = InStr(loopp, line, "{")
+                                    startPos = InStr(searchFrom, line, "{")
                                     If startPos = Nothing Then Exit Do
                                     endPos = InStr(startPos, line, "}")
                                     If endPos - startPos = 37 Then
@@ -668,7 +668,7 @@ Partial Module Module1
                                             CLSIDnames(numCLSID) = UCase(Mid(line, startPos, 38))
                                         End If
                                     End If
-                                    loopp = startPos + 1
+                                    searchFrom = startPos + 1
                                 Loop
                             End If
                         End If
