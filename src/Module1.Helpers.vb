@@ -421,59 +421,59 @@ Partial Module Module1
                 resourceIndex += 1
             Loop Until resourceIndex > counter
 
-            Dim ff As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY() = resources.DirectoryEntries
-            Dim ii As Integer = 0
-            Dim n2 As Integer = 0
+            Dim typeEntries As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY() = resources.DirectoryEntries
+            Dim typeIndex As Integer = 0
+            Dim leafIndex As Integer = 0
 
             Do
-                Dim de As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY = ff(ii)
+                Dim typeEntry As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY = typeEntries(typeIndex)
 
-                If de.ResourceDirectory.DirectoryEntries IsNot Nothing Then
+                If typeEntry.ResourceDirectory.DirectoryEntries IsNot Nothing Then
 
-                    Dim ff2 As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY() = de.ResourceDirectory.DirectoryEntries
-                    Dim ii2 As Integer = 0
+                    Dim nameEntries As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY() = typeEntry.ResourceDirectory.DirectoryEntries
+                    Dim nameIndex As Integer = 0
 
                     ' These Do loops run their body before testing, so each entry is assumed to
                     ' have at least one child.
                     Do
-                        Dim de2 As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY = ff2(ii2)
+                        Dim nameEntry As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY = nameEntries(nameIndex)
 
-                        Dim ff3 As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY() = de2.ResourceDirectory.DirectoryEntries
-                        Dim ii3 As Integer = 0
+                        Dim languageEntries As PeNet.Structures.IMAGE_RESOURCE_DIRECTORY_ENTRY() = nameEntry.ResourceDirectory.DirectoryEntries
+                        Dim languageIndex As Integer = 0
 
                         Do
-                            ' n2 is a flat index over all leaves of all types, so these arrays
-                            ' grow by one per leaf.
-                            ReDim Preserve PEResource(n2)
-                            ReDim Preserve PEResource2(n2)
-                            ReDim Preserve PEResource4(n2)
+                            ' leafIndex is a flat index over all leaves of all types, so these
+                            ' arrays grow by one per leaf.
+                            ReDim Preserve PEResource(leafIndex)
+                            ReDim Preserve PEResource2(leafIndex)
+                            ReDim Preserve PEResource4(leafIndex)
 
-                            PEResource(n2) = Get_Fileoffset(CLng(ff3(ii3).ResourceDataEntry.OffsetToData), Sections)
-                            PEResource2(n2) = ff3(ii3).ResourceDataEntry.Size1
-                            ' Takes the type name by the top-level index ii.
-                            PEResource4(n2) = PEResource3(ii)
+                            PEResource(leafIndex) = Get_Fileoffset(CLng(languageEntries(languageIndex).ResourceDataEntry.OffsetToData), Sections)
+                            PEResource2(leafIndex) = languageEntries(languageIndex).ResourceDataEntry.Size1
+                            ' Takes the type name by the top-level index, typeIndex.
+                            PEResource4(leafIndex) = PEResource3(typeIndex)
 
-                            n = de.ID
+                            n = typeEntry.ID
                             If n > 32767 Then n = n - 32768
                             If n > 25 Then n = 25
 
-                            ' Column ii2 + 1 keeps column 0 free. Several language leaves under
-                            ' one entry write the same column, so only the last remains.
-                            Resource1(n, ii2 + 1) = PEResource(n2)
-                            Resource2(n, ii2 + 1) = PEResource2(n2)
-                            Resource3(n, ii2 + 1) = -999
-                            Resource4(n, ii2 + 1) = ii2.ToString
+                            ' Column nameIndex + 1 keeps column 0 free. Several language leaves
+                            ' under one entry write the same column, so only the last remains.
+                            Resource1(n, nameIndex + 1) = PEResource(leafIndex)
+                            Resource2(n, nameIndex + 1) = PEResource2(leafIndex)
+                            Resource3(n, nameIndex + 1) = -999
+                            Resource4(n, nameIndex + 1) = nameIndex.ToString
 
-                            ii3 += 1
-                            n2 += 1
+                            languageIndex += 1
+                            leafIndex += 1
                             isResources = True
-                        Loop While ii3 < ff3.Length
+                        Loop While languageIndex < languageEntries.Length
 
-                        ii2 += 1
-                    Loop While ii2 < ff2.Length
+                        nameIndex += 1
+                    Loop While nameIndex < nameEntries.Length
                 End If
-                ii += 1
-            Loop Until ii >= ff.Length
+                typeIndex += 1
+            Loop Until typeIndex >= typeEntries.Length
 
             Return result
         Else
