@@ -58,10 +58,10 @@ Partial Module Module1
     ''' &lt;name&gt;_Resource folder must already exist, or WriteAllBytes throws. Countpic restarts
     ''' at 1 on every call, so a second run overwrites earlier files.
     ''' </summary>
-    Public Sub RipDIB(ByVal fil1 As String)
+    Public Sub RipDIB(ByVal path As String)
         Dim dat1() As Byte
         Dim output() As Byte
-        dat1 = IO.File.ReadAllBytes(fil1)
+        dat1 = IO.File.ReadAllBytes(path)
         Dim i1 As Integer
         Dim iconHeader32_32bit As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &H10, &H0, &H0, &H16, &H0, &H0, &H0}
         Dim iconHeader32_24bit As Byte() = {0, 0, 1, 0, 1, 0, &H20, &H20, &H0, &H0, &H0, &H0, &H0, &H0, &HA8, &HC, &H0, &H0, &H16, &H0, &H0, &H0}
@@ -362,10 +362,10 @@ Partial Module Module1
     ''' This saves each "BM" block whose declared size fits the file as rip&lt;N&gt;.bmp. The same
     ''' folder rules apply as in RipDIB.
     ''' </summary>
-    Public Sub RipBMP(ByVal fil1 As String)
+    Public Sub RipBMP(ByVal path As String)
         Dim dat1() As Byte
         Dim dat2() As Byte
-        dat1 = IO.File.ReadAllBytes(fil1)
+        dat1 = IO.File.ReadAllBytes(path)
         Dim i1, len1, offb As Integer
         Dim Countpic As Integer = 0
         For i1 = 0 To dat1.GetUpperBound(0) - 14
@@ -459,13 +459,13 @@ Partial Module Module1
         Return result1
     End Function
     ''' <summary>
-    ''' Runs demangle.exe from the startup folder and returns everything it prints. file1 is passed
-    ''' as the raw argument string. Start throws if the program cannot be launched.
+    ''' Runs demangle.exe from the startup folder and returns everything it prints. arguments is
+    ''' passed as the raw argument string. Start throws if the program cannot be launched.
     ''' </summary>
-    Private Function GetDemangledNames(ByVal file1 As String) As String
+    Private Function GetDemangledNames(ByVal arguments As String) As String
         Dim proc1 As New Process
         proc1.StartInfo.FileName = Application.StartupPath & "\demangle.exe"
-        proc1.StartInfo.Arguments = file1
+        proc1.StartInfo.Arguments = arguments
         proc1.StartInfo.RedirectStandardOutput = True
         proc1.StartInfo.UseShellExecute = False
         proc1.StartInfo.CreateNoWindow = True

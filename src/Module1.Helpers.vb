@@ -486,8 +486,8 @@ Partial Module Module1
     ''' containing both "MFC42.DLL" and "Delphi" reports Delphi. ASCII decoding turns bytes above
     ''' 127 into "?", and the search is case-sensitive.
     ''' </summary>
-    Public Function GetCompiler(fil1 As String) As String
-        Dim FileBytes() As Byte = File.ReadAllBytes(fil1)
+    Public Function GetCompiler(path As String) As String
+        Dim FileBytes() As Byte = File.ReadAllBytes(path)
         Dim fileString As String = System.Text.Encoding.ASCII.GetString(FileBytes)
         Dim result As String = ""
 
@@ -628,8 +628,8 @@ Partial Module Module1
     ''' The single-byte code page 1252 maps each byte to one character, so Mid positions follow
     ''' bytes and byte 255 is Chr(255). (Encoding.Default is UTF-8 under Mono.)
     ''' </summary>
-    Public Function GetMessages(fil1 As String) As String
-        Dim FileBytes() As Byte = File.ReadAllBytes(fil1)
+    Public Function GetMessages(path As String) As String
+        Dim FileBytes() As Byte = File.ReadAllBytes(path)
         Dim fileString As String = System.Text.Encoding.GetEncoding(1252).GetString(FileBytes)
         Dim result As String = ""
         Dim n1 As Integer, n2 As Integer
